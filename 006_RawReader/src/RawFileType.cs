@@ -1,0 +1,65 @@
+using System.Windows.Forms;
+using System.IO;
+
+namespace RawReader
+{
+    public class RawFileTypes : PaintDotNet.IFileTypeFactory
+    {
+        private static readonly PaintDotNet.FileType Raw = new RawFileType();
+        private static PaintDotNet.FileType[] fileTypes = new PaintDotNet.FileType[] { Raw };
+
+        public PaintDotNet.FileType[] GetFileTypeInstances()
+        {
+            return fileTypes;
+        }
+    }
+
+    public sealed class RawFileType : PaintDotNet.FileType
+    {
+        public RawFileType()
+            : base("Raw", PaintDotNet.FileTypeFlags.SupportsLoading | PaintDotNet.FileTypeFlags.SupportsLayers, new string[] {".raw", ".dng", ".nef", ".crw", ".cr2", ".mrw", ".raf", ".x3f", ".orf" } )
+        {
+        }
+
+        protected override PaintDotNet.Document OnLoad(System.IO.Stream input)
+        {
+            // The stream may already have been read from, so it is rewound before the dialog looks
+            // at it.
+            input.Seek(0, SeekOrigin.Begin);
+            RawFileDialog fileDialog = new RawFileDialog(input);
+
+            // A cancelled dialog returns null, so nothing is opened.
+            if (fileDialog.ShowDialog() != DialogResult.OK)
+            {
+                return null;
+            }
+
+            // Reads the whole file into memory, since the decoder takes the file as one byte
+            // array; the int cast limits this to files under 2 GB.
+            byte[] stream = new byte[input.Length];
+            input.Seek(0, SeekOrigin.Begin);
+            input.Read(stream, 0, (int)input.Length);
+
+            dcraw.IdentifyInfo identifyInfo = new dcraw.IdentifyInfo();
+            // Identification failing means the decoder does not recognise the file, so loading
+            // stops with an error.
+            dcraw.ReturnResult ret = dcraw.ReadIdentifyInfo(stream, ref identifyInfo);
+            if (ret != dcraw.ReturnResult.Ok)
+            {
+                MessageBox.Show("Cannot get information from stream.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                return null;
+            }
+
+            LoadFileDialog loadFileDialog = new LoadFileDialog(identifyInfo.cameraMake, identifyInfo.cameraModel, fileDialog.FilterInfo, stream);
+            // The dialog's result is not checked; its Layer must be set before it closes or the
+            // next line fails.
+            loadFileDialog.ShowDialog();
+
+            // Document size comes from the decoded layer, so the layer fills the canvas exactly.
+            PaintDotNet.Document document = new PaintDotNet.Document(loadFileDialog.Layer.Width, loadFileDialog.Layer.Height);
+            document.Layers.Add(loadFileDialog.Layer);
+
+            return document;
+        }
+    }
+}
