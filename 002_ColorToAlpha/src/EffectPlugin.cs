@@ -341,10 +341,12 @@ namespace ColorToAlpha
                                 multiplier = bnessSoft;
                             }//END B
 
-                            // In the ranges, multiplier is 0, or slightly negative near the
-                            // bounds. Ceiling marks that case, and 1 - newBaseAlpha is added
+                            // The checks give 1 for a pixel inside the ranges, so it is turned
+                            // round: in the ranges multiplier is then 0, rising to 1 beyond the
+                            // tolerance. Ceiling marks the 0 case, and 1 - newBaseAlpha is added
                             // there. The clamp then keeps alpha at or above BaseAlpha / 255 of the
                             // source.
+                            multiplier = 1 - multiplier;
                             double multiplierMod = Math.Ceiling(multiplier);
                             double multiplierInverse = multiplier + (1f - newBaseAlpha) * (1 - multiplierMod);
                             if (multiplierInverse < 1f - newBaseAlpha)
@@ -540,6 +542,7 @@ namespace ColorToAlpha
                             multiplier = bnessSoft;
                         }//END B
 
+                        multiplier = 1 - multiplier;
                         double multiplierMod = Math.Ceiling(multiplier);
                         double multiplierInverse = multiplier + (1 - newBaseAlpha) * (1 - multiplierMod);
                         if (multiplierInverse < 1f - newBaseAlpha)
