@@ -36,8 +36,8 @@ Public Class Form1
                 Dim configText As String = reader.ReadToEnd()
                 reader.Close()
                 If configText <> "" Then
-                    ' The whole file text becomes the path, including any trailing line break.
-                    installationdirectory = configText
+                    ' The file's text is the path; the line break an editor leaves at its end is dropped.
+                    installationdirectory = configText.TrimEnd(ControlChars.Cr, ControlChars.Lf)
                 Else
                     MessageBox.Show("Could not find a Registry Key for Paint.Net, now using Default Installation Directory. See Help for alternative Methods of finding an Installation Directory.", "Notice!")
                     installationdirectory = "C:\Program Files\Paint.Net\"
@@ -53,8 +53,23 @@ Public Class Form1
 
     End Sub
 
+    ''' <summary>
+    ''' Returns the named value of the key under the hive, or "" with ErrInfo saying whether the
+    ''' key or the value was missing.
+    ''' </summary>
     Public Function RegValue(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String, ByRef ErrInfo As String) As String
-
+        Dim regKey As RegistryKey = RegistryKey.OpenBaseKey(Hive, RegistryView.Default).OpenSubKey(Key)
+        If regKey Is Nothing Then
+            ErrInfo = "The registry key " & Key & " does not exist."
+            Return ""
+        End If
+        Dim value As Object = regKey.GetValue(ValueName)
+        regKey.Close()
+        If value Is Nothing Then
+            ErrInfo = "The registry key " & Key & " has no value " & ValueName & "."
+            Return ""
+        End If
+        Return CStr(value)
     End Function
 
     ''' <summary>
