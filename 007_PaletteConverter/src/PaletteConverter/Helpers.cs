@@ -50,6 +50,15 @@ namespace PaletteConverter
         }
 
         /// <summary>
+        /// Splits palette code into its entries, one a line; line ends and blank lines stay for
+        /// the caller to trim and skip.
+        /// </summary>
+        public static string[] GetPaletteCodeColours(string code)
+        {
+            return code.Split('\n');
+        }
+
+        /// <summary>
         /// Eight digits are read as AARRGGBB, anything else as RRGGBB with full alpha. For example,
         /// "FF102030" gives A=255, R=16, G=32, B=48. Non-hex digits make int.Parse throw.
         /// </summary>

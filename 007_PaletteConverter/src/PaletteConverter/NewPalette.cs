@@ -21,7 +21,7 @@ namespace PaletteConverter
         /// </summary>
         public static void DoNewPalette()
         {
-            GlobalData.LoadedPalette = StoredPalette.CreateEmptyPalette(96);
+            GlobalData.LoadedPalette = Helpers.CreateEmptyPalette(96);
             GlobalData.SelectedIndex = 0;
             GlobalData.LoadedFile = null;
             GlobalData.LastLoadedFile = null;
