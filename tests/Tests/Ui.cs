@@ -14,16 +14,20 @@ namespace Tests
     /// <summary>Helpers that act as the user and the host would.</summary>
     static class Ui
     {
-        /// <summary>Runs act on the next modal window (a dialog or a message box) once it shows.</summary>
+        /// <summary>
+        /// Runs act on the next modal window (a dialog or a message box) once it has shown for half
+        /// a second, as a file dialog fills itself after it shows.
+        /// </summary>
         public static void OnNextDialog(Action<Form> act)
         {
             Timer timer = new Timer();
             timer.Interval = 100;
+            int seen = 0;
             timer.Tick += delegate
             {
                 foreach (Form f in new ArrayList(Application.OpenForms))
                 {
-                    if (f.Modal && f.Visible)
+                    if (f.Modal && f.Visible && ++seen == 5)
                     {
                         timer.Stop();
                         act(f);

@@ -1,0 +1,122 @@
+using System;
+using System.Drawing;
+using System.IO;
+using System.Runtime.Serialization.Formatters.Binary;
+using System.Threading;
+using System.Windows.Forms;
+using jalbevio.effects.scriptlab;
+using jalbevio.effects.scriptlab.batchprocessor;
+using Xunit;
+
+namespace Tests
+{
+    public class BatchProcessorTests
+    {
+        static string Folder()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(folder);
+            return folder;
+        }
+
+        // Color to Alpha inverted (so only the orange half stays), then Gaussian Blur of radius 4.
+        static string Script(string folder)
+        {
+            ScriptLabScript script = new ScriptLabScript();
+            script.Add("Color to Alpha", "Invert", true);
+            script.Add("Gaussian Blur", "Radius", 4);
+            string path = Path.Combine(folder, "two.sls");
+            using (FileStream file = File.Create(path))
+                new BinaryFormatter().Serialize(file, script);
+            return path;
+        }
+
+        static void Type(Dialog dialog, string field, string text)
+        {
+            Ui.Field<TextBox>(dialog, field).Text = text;
+        }
+
+        [Fact]
+        public void GoRunsTheScriptOnEveryPictureAndWritesPngCopies()
+        {
+            string folder = Folder(), output = Folder();
+            string[] pictures = new string[3];
+            for (int i = 0; i < 3; i++)
+            {
+                pictures[i] = Path.Combine(folder, "p" + i + ".png");
+                using (Bitmap bitmap = new Bitmap(40, 10))
+                {
+                    for (int x = 0; x < 40; x++)
+                        for (int y = 0; y < 10; y++)
+                            bitmap.SetPixel(x, y, x < 20 ? Color.FromArgb(230, 150, 90) : Color.FromArgb(50, 80, 200));
+                    bitmap.Save(pictures[i]);
+                }
+            }
+            Dialog dialog = new Dialog(new[] { Script(folder) });
+            dialog.Show();
+            Type(dialog, "txtFolder", output);
+            Button go = Ui.Field<Button>(dialog, "btnOK");
+            Assert.True(go.Enabled);
+
+            Ui.OnNextDialog(files =>
+            {
+                Label label = Ui.Find<Label>(files, l => l.Text == "File name:");
+                Ui.Find<ComboBox>(files, c => Math.Abs(c.Top - label.Top) < 8).Text = "\"" + string.Join("\" \"", pictures) + "\"";
+                Ui.Click(files, "Open");
+            });
+            dialog.GetType().GetMethod("AddImages", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(dialog, null);
+            Assert.Equal(3, Ui.Field<FlowLayoutPanel>(dialog, "thumbspanel").Controls.Count);
+
+            go.PerformClick();
+            DateTime end = DateTime.Now.AddSeconds(60);
+            while (Ui.Field<object>(dialog, "state").ToString() != "Idle" && DateTime.Now < end)
+            {
+                Application.DoEvents();
+                Thread.Sleep(20);
+            }
+            dialog.Close();
+
+            foreach (string picture in pictures)
+            {
+                using (Bitmap result = new Bitmap(Path.Combine(output, Path.GetFileName(picture))))
+                {
+                    Assert.Equal(255, result.GetPixel(2, 5).A);
+                    Assert.Equal(Color.FromArgb(230, 150, 90).ToArgb(), result.GetPixel(2, 5).ToArgb());
+                    Assert.True(result.GetPixel(37, 5).A < 5, "the blue half turns transparent");
+                    Assert.InRange(result.GetPixel(20, 5).A, 20, 235);
+                }
+            }
+        }
+
+        [Fact]
+        public void ATmpArgumentLoadsTheScriptScriptLabPasses()
+        {
+            string folder = Folder();
+            Dialog dialog = new Dialog(new[] { "/tmp:" + Script(folder) });
+            dialog.Show();
+            Type(dialog, "txtFolder", folder);
+            Assert.Equal("loaded from scriptlab...", Ui.Field<TextBox>(dialog, "txtScript").Text);
+            Assert.Equal(2, Ui.Field<ScriptLabScript>(dialog, "sls").Steps.Count);
+            Assert.True(Ui.Field<Button>(dialog, "btnOK").Enabled);
+            dialog.Close();
+        }
+
+        [Fact]
+        public void AMissingScriptOrFolderTurnsItsFieldPinkAndKeepsGoOff()
+        {
+            string folder = Folder();
+            Dialog dialog = new Dialog(new[] { Script(folder) });
+            dialog.Show();
+            Type(dialog, "txtFolder", Path.Combine(folder, "missing"));
+            Assert.Equal(Color.LightPink, Ui.Field<TextBox>(dialog, "txtFolder").BackColor);
+            Assert.False(Ui.Field<Button>(dialog, "btnOK").Enabled);
+
+            Type(dialog, "txtFolder", folder);
+            Assert.True(Ui.Field<Button>(dialog, "btnOK").Enabled);
+            Type(dialog, "txtScript", Path.Combine(folder, "missing.sls"));
+            Assert.Equal(Color.LightPink, Ui.Field<TextBox>(dialog, "txtScript").BackColor);
+            Assert.False(Ui.Field<Button>(dialog, "btnOK").Enabled);
+            dialog.Close();
+        }
+    }
+}
