@@ -110,7 +110,7 @@ namespace RawReader
             dcraw.IdentifyInfo identifyInfo = new dcraw.IdentifyInfo();
             // The designer texts hold {0}/{1} placeholders and are formatted only once, here. On
             // failure the labels keep their raw placeholders.
-            if (dcraw.ReadIdentifyInfo(data, ref identifyInfo) == (int)dcraw.ReturnResult.Success)
+            if (dcraw.ReadIdentifyInfo(data, ref identifyInfo) == (int)dcraw.ReturnResult.Ok)
             {
                 // set window title, status values
                 Text = string.Format(Text, identifyInfo.cameraMake, identifyInfo.cameraModel);
@@ -587,6 +587,14 @@ namespace RawReader
 
                     // copy image data
                     byte[] data = (byte[])e.Result;
+                    // The decoder packs red, green, blue, while a 24-bit bitmap keeps blue, green,
+                    // red, so each pixel's red and blue change places first.
+                    for (int i = 0; i < identifyInfo.loadedImageWidth * identifyInfo.loadedImageHeight * 3; i += 3)
+                    {
+                        byte red = data[i];
+                        data[i] = data[i + 2];
+                        data[i + 2] = red;
+                    }
                     IntPtr row = bitmapData.Scan0;
                     // Rows are copied one at a time because the dcraw buffer is packed at width*3
                     // bytes per row, while a bitmap stride is padded to a multiple of 4. For
@@ -650,7 +658,7 @@ namespace RawReader
             // The ValueChanged handlers only store values in filterInfo, and reprocessing starts
             // here once a value is set.
             dcraw.ReturnResult result = dcraw.GetIdentifyInfo(ref identifyInfo);
-            if (result == dcraw.ReturnResult.Success)
+            if (result == dcraw.ReturnResult.Ok)
             {
                 // update image, if loaded
                 if (!updater.IsBusy && !loader.IsBusy)

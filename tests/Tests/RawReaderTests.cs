@@ -1,0 +1,106 @@
+using System;
+using System.IO;
+using System.Windows.Forms;
+using PaintDotNet;
+using RawReader;
+using Xunit;
+
+namespace Tests
+{
+    public class RawReaderTests
+    {
+        static FileType Raw()
+        {
+            return new RawFileTypes().GetFileTypeInstances()[0];
+        }
+
+        static string Shot()
+        {
+            string path = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".dng");
+            Dng.Write(path);
+            return path;
+        }
+
+        /// <summary>Acts on the preview dialog once its preview has been processed.</summary>
+        static void WhenPreviewShows(Action<RawFileDialog> act)
+        {
+            Ui.OnNextDialog(form =>
+            {
+                Timer wait = new Timer();
+                wait.Interval = 100;
+                wait.Tick += delegate
+                {
+                    if (Ui.Field<PictureBox>(form, "previewImage").Image == null) return;
+                    wait.Stop();
+                    act((RawFileDialog)form);
+                };
+                wait.Start();
+            });
+        }
+
+        static Document Open(string path)
+        {
+            using (FileStream stream = File.OpenRead(path))
+                return Raw().Load(stream);
+        }
+
+        [Fact]
+        public void ThePreviewShowsTheCamerasDataAndOpenDecodesTheWholePicture()
+        {
+            string title = null, iso = null;
+            System.Drawing.Color previewLeft = System.Drawing.Color.Empty;
+            dcraw.FilterInfo brighter = new dcraw.FilterInfo(), darker = new dcraw.FilterInfo();
+            WhenPreviewShows(dialog =>
+            {
+                title = dialog.Text;
+                iso = Ui.Field<Label>(dialog, "isoLabel").Text;
+                previewLeft = ((System.Drawing.Bitmap)Ui.Field<PictureBox>(dialog, "previewImage").Image).GetPixel(2, 8);
+                Ui.Field<ValuePanel>(dialog, "brightnessValue").Value = 50;
+                Ui.Field<ValuePanel>(dialog, "blacksValue").Value = -100;
+                brighter = dialog.FilterInfo;
+                Ui.Field<ValuePanel>(dialog, "brightnessValue").Value = -4;
+                Ui.Field<ValuePanel>(dialog, "blacksValue").Value = 0;
+                darker = dialog.FilterInfo;
+                Ui.Click(dialog, "Open");
+            });
+            Document doc = Open(Shot());
+
+            Assert.Contains("Testmaker CFA 32", title);
+            Assert.Equal("ISO: 200", iso);
+            Assert.True(previewLeft.R > previewLeft.B + 50, "the preview's left half is red");
+            Assert.Equal(6f, brighter.brightness);
+            Assert.Equal(27, brighter.black);
+            Assert.Equal(0.2f, darker.brightness);
+            Assert.Equal(127, darker.black);
+            Assert.Equal(new System.Drawing.Size(Dng.Width, Dng.Height), doc.Size);
+            Surface picture = ((BitmapLayer)doc.Layers[0]).Surface;
+            ColorBgra left = picture[4, Dng.Height / 2], right = picture[Dng.Width - 5, Dng.Height / 2];
+            Assert.True(left.R > left.B + 50, "the left half is red");
+            Assert.True(right.B > right.R + 50, "the right half is blue");
+        }
+
+        [Fact]
+        public void CancelOpensNothing()
+        {
+            WhenPreviewShows(dialog => Ui.Click(dialog, "Cancel"));
+            Assert.Null(Open(Shot()));
+        }
+
+        [Fact]
+        public void AFileThatIsNoRawPictureSaysSo()
+        {
+            string path = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".dng");
+            File.WriteAllText(path, "no picture here");
+            string title = null, shown = null;
+            Ui.OnNextDialog(dialog =>
+            {
+                title = dialog.Text;
+                Ui.OnNextDialog(box => { shown = Ui.Field<string>(box, "msgbox_text"); box.Close(); });
+                Ui.Click(dialog, "Open");
+            });
+            Assert.Null(Open(path));
+            Assert.Contains("Cannot load image", title);
+            Assert.Equal("Cannot get information from stream.", shown);
+        }
+    }
+}
