@@ -48,8 +48,6 @@ namespace PaintDotNet
         public Document(Size size) : this(size.Width, size.Height) { }
 
         public Size Size { get { return size; } }
-        public int Width { get { return size.Width; } }
-        public int Height { get { return size.Height; } }
         public List<Layer> Layers { get { return layers; } }
 
         public void Render(RenderArgs args)
@@ -130,12 +128,8 @@ namespace PaintDotNet
         SupportsLayers = 4,
     }
 
-    public class SaveConfigToken : ICloneable
+    public class SaveConfigToken
     {
-        public object Clone()
-        {
-            return MemberwiseClone();
-        }
     }
 
     public interface IFileTypeFactory
@@ -146,20 +140,13 @@ namespace PaintDotNet
     public abstract class FileType
     {
         private readonly string name;
-        private readonly FileTypeFlags flags;
         private readonly string[] extensions;
 
         protected FileType(string name, FileTypeFlags flags, string[] extensions)
         {
             this.name = name;
-            this.flags = flags;
             this.extensions = extensions;
         }
-
-        public string Name { get { return name; } }
-        public string[] Extensions { get { return extensions; } }
-        public bool SupportsLoading { get { return (flags & FileTypeFlags.SupportsLoading) != 0; } }
-        public bool SupportsSaving { get { return (flags & FileTypeFlags.SupportsSaving) != 0; } }
 
         public Document Load(Stream input)
         {
@@ -210,7 +197,7 @@ namespace PaintDotNet
             types.Add(new GdiPlusFileType("BMP", ImageFormat.Bmp, ".bmp"));
             types.Add(new GdiPlusFileType("JPEG", ImageFormat.Jpeg, ".jpg", ".jpeg"));
             foreach (FileType type in types)
-                if (Array.IndexOf(type.Extensions, ext) >= 0) return type;
+                if (Array.IndexOf(type.extensions, ext) >= 0) return type;
             throw new NotSupportedException("No file type opens " + ext + " files");
         }
     }

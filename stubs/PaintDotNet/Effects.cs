@@ -25,14 +25,7 @@ namespace PaintDotNet.Effects
     [AttributeUsage(AttributeTargets.Class)]
     public sealed class EffectCategoryAttribute : Attribute
     {
-        private readonly EffectCategory category;
-
-        public EffectCategoryAttribute(EffectCategory category)
-        {
-            this.category = category;
-        }
-
-        public EffectCategory Category { get { return category; } }
+        public EffectCategoryAttribute(EffectCategory category) { }
     }
 
     public static class SubmenuNames
@@ -53,15 +46,11 @@ namespace PaintDotNet.Effects
     public class EffectEnvironmentParameters
     {
         private readonly PdnRegion selection;
-        private readonly Surface sourceSurface;
 
         public EffectEnvironmentParameters(ColorBgra primaryColor, ColorBgra secondaryColor, float brushWidth, PdnRegion selection, Surface sourceSurface)
         {
             this.selection = selection;
-            this.sourceSurface = sourceSurface;
         }
-
-        public Surface SourceSurface { get { return sourceSurface; } }
 
         /// <summary>The selection clipped to the bounds; the whole of the bounds where none was set.</summary>
         public PdnRegion GetSelection(Rectangle boundingRect)
@@ -73,8 +62,6 @@ namespace PaintDotNet.Effects
     public abstract class Effect
     {
         private readonly string name;
-        private readonly Image image;
-        private readonly string subMenuName;
         private readonly EffectFlags flags;
         private EffectEnvironmentParameters environmentParameters =
             new EffectEnvironmentParameters(default(ColorBgra), default(ColorBgra), 2.0f, null, null);
@@ -85,14 +72,10 @@ namespace PaintDotNet.Effects
         protected Effect(string name, Image image, string subMenuName, EffectFlags flags)
         {
             this.name = name;
-            this.image = image;
-            this.subMenuName = subMenuName;
             this.flags = flags;
         }
 
         public string Name { get { return name; } }
-        public Image Image { get { return image; } }
-        public string SubMenuName { get { return subMenuName; } }
         public EffectFlags EffectFlags { get { return flags; } }
 
         public EffectEnvironmentParameters EnvironmentParameters
@@ -162,9 +145,6 @@ namespace PaintDotNet.Effects
         protected EffectConfigToken theEffectToken;
 
         public event EventHandler EffectTokenChanged;
-
-        public Effect Effect { get; set; }
-        public Surface EffectSourceSurface { get; set; }
 
         public EffectConfigToken EffectToken
         {

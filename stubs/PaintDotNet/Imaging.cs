@@ -244,19 +244,17 @@ namespace PaintDotNet
         }
     }
 
-    /// <summary>Hue in degrees (0..359), saturation and value in percent.</summary>
+    /// <summary>Hue in degrees (0..359), saturation in percent.</summary>
     public class HsvColor
     {
         public int Hue;
         public int Saturation;
-        public int Value;
 
         public static HsvColor FromColor(Color color)
         {
             int max = Math.Max(color.R, Math.Max(color.G, color.B));
             int min = Math.Min(color.R, Math.Min(color.G, color.B));
             HsvColor hsv = new HsvColor();
-            hsv.Value = max * 100 / 255;
             hsv.Saturation = max == 0 ? 0 : (max - min) * 100 / max;
             hsv.Hue = max == min ? 0 : (int)color.GetHue() % 360;
             return hsv;

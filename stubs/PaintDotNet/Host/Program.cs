@@ -98,8 +98,6 @@ namespace PaintDotNet
                     : null, dst, src);
                 return dst;
             }
-            dialog.Effect = effect;
-            dialog.EffectSourceSurface = src;
             Form preview = PictureWindow(name, dst);
             Render(effect, dialog.EffectToken, dst, src);
             dialog.EffectTokenChanged += delegate
