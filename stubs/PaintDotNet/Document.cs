@@ -98,17 +98,15 @@ namespace PaintDotNet
             Document doc = new Document(image.Width, image.Height);
             Surface surface = new Surface(image.Width, image.Height);
             Bitmap bitmap = image as Bitmap ?? new Bitmap(image);
+            BitmapData data = bitmap.LockBits(surface.Bounds, ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb);
+            byte[] row = new byte[surface.Stride];
+            for (int y = 0; y < surface.Height; y++)
             {
-                BitmapData data = bitmap.LockBits(surface.Bounds, ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb);
-                byte[] row = new byte[surface.Stride];
-                for (int y = 0; y < surface.Height; y++)
-                {
-                    Marshal.Copy(new IntPtr(data.Scan0.ToInt64() + (long)y * data.Stride), row, 0, row.Length);
-                    unsafe { Marshal.Copy(row, 0, new IntPtr(surface.GetPointAddressUnchecked(0, y)), row.Length); }
-                }
-                bitmap.UnlockBits(data);
-                if (bitmap != image) bitmap.Dispose();
+                Marshal.Copy(new IntPtr(data.Scan0.ToInt64() + (long)y * data.Stride), row, 0, row.Length);
+                unsafe { Marshal.Copy(row, 0, new IntPtr(surface.GetPointAddressUnchecked(0, y)), row.Length); }
             }
+            bitmap.UnlockBits(data);
+            if (bitmap != image) bitmap.Dispose();
             doc.Layers.Add(new BitmapLayer(surface));
             return doc;
         }
