@@ -19,6 +19,7 @@ namespace RawReader
 
         public ValuePanel()
         {
+            Size = new Size(213, 55);
             nameLabel.Location = new Point(10, 4);
             nameLabel.AutoSize = true;
             valueLabel.Location = new Point(150, 4);
@@ -41,7 +42,6 @@ namespace RawReader
             Controls.Add(valueLabel);
             Controls.Add(slider);
             valueLabel.Text = slider.Value.ToString();
-            Size = new Size(213, 55);
         }
 
         private void OnValueSet()

@@ -117,7 +117,10 @@ namespace PaintDotNet
             }
         }
 
-        /// <summary>A bitmap over this surface's own pixels: drawing on one changes the other.</summary>
+        /// <summary>
+        /// A bitmap made over this surface's pixels. Under Mono it holds a copy taken when it is
+        /// made, so later changes to the surface do not reach it.
+        /// </summary>
         public Bitmap CreateAliasedBitmap()
         {
             return new Bitmap(width, height, Stride, PixelFormat.Format32bppArgb, scan0);
@@ -147,7 +150,7 @@ namespace PaintDotNet
         public Rectangle Bounds { get { return surface.Bounds; } }
         public Size Size { get { return surface.Size; } }
 
-        /// <summary>Shows the same pixels as Surface.</summary>
+        /// <summary>Surface's pixels as a bitmap, made when it is first asked for.</summary>
         public Bitmap Bitmap
         {
             get

@@ -19,6 +19,7 @@ namespace PaletteConverter
             colours.Minimum = 1;
             colours.Maximum = 10000;
             colours.Location = new Point(130, 12);
+            colours.Width = 76;
             Button ok = new Button();
             ok.Text = "OK";
             ok.DialogResult = DialogResult.OK;

@@ -98,12 +98,12 @@ namespace PaintDotNet
                     : null, dst, src);
                 return dst;
             }
-            Form preview = PictureWindow(name, dst);
             Render(effect, dialog.EffectToken, dst, src);
+            Form preview = PictureWindow(name, dst);
             dialog.EffectTokenChanged += delegate
             {
                 Render(effect, dialog.EffectToken, dst, src);
-                preview.Controls[0].Invalidate();
+                ((PictureBox)preview.Controls[0]).Image = dst.CreateAliasedBitmap();
             };
             preview.Show();
             dialog.StartPosition = FormStartPosition.CenterScreen;
