@@ -39,12 +39,7 @@ namespace RawReader
             StartPosition = FormStartPosition.CenterScreen;
 
             loader.DoWork += new DoWorkEventHandler(OnLoaderDoWork);
-            loader.RunWorkerCompleted += delegate(object sender, RunWorkerCompletedEventArgs e)
-            {
-                // the layer is handed over on the dialog's own thread
-                if (IsHandleCreated && !IsDisposed)
-                    Invoke(new RunWorkerCompletedEventHandler(OnLoaderRunWorkerCompleted), new object[] { sender, e });
-            };
+            loader.RunWorkerCompleted += new RunWorkerCompletedEventHandler(OnLoaderRunWorkerCompleted);
         }
 
         /// <summary>

@@ -222,16 +222,6 @@ namespace PaintDotNet
             return (byte)x;
         }
 
-        public static byte ClampToByte(float x)
-        {
-            return ClampToByte((double)x);
-        }
-
-        public static byte ClampToByte(int x)
-        {
-            return x > 255 ? (byte)255 : x < 0 ? (byte)0 : (byte)x;
-        }
-
         /// <summary>The size that fits within maxEdgeLength on its longer side, keeping the aspect.</summary>
         public static Size ComputeThumbnailSize(Size original, int maxEdgeLength)
         {

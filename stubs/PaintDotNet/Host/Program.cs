@@ -75,8 +75,8 @@ namespace PaintDotNet
 
         /// <summary>
         /// Renders the effect over the whole picture. A configurable effect shows its dialog over
-        /// the picture, which is rendered again whenever the dialog changes its token; Cancel
-        /// gives null.
+        /// the picture, which is rendered again whenever the dialog changes its token; OK gives
+        /// that last render, Cancel null.
         /// </summary>
         static Surface ApplyEffect(string effectsFolder, string name, Surface src)
         {
@@ -109,9 +109,7 @@ namespace PaintDotNet
             dialog.StartPosition = FormStartPosition.CenterScreen;
             DialogResult result = dialog.ShowDialog(preview);
             preview.Close();
-            if (result != DialogResult.OK) return null;
-            Render(effect, dialog.EffectToken, dst, src);
-            return dst;
+            return result == DialogResult.OK ? dst : null;
         }
 
         static void Render(Effect effect, EffectConfigToken token, Surface dst, Surface src)
