@@ -36,6 +36,14 @@ namespace Tests
             Ui.Field<TextBox>(dialog, field).Text = text;
         }
 
+        /// <summary>Types the text into the file dialog's File name box and clicks Open.</summary>
+        static void Type(Form files, string text)
+        {
+            Label label = Ui.Find<Label>(files, l => l.Text == "File name:");
+            Ui.Find<ComboBox>(files, c => Math.Abs(c.Top - label.Top) < 8).Text = text;
+            Ui.Click(files, "Open");
+        }
+
         [Fact]
         public void GoRunsTheScriptOnEveryPictureAndWritesPngCopies()
         {
@@ -58,11 +66,11 @@ namespace Tests
             Button go = Ui.Field<Button>(dialog, "btnOK");
             Assert.True(go.Enabled);
 
+            // The folder first, as the dialog starts in the user's Pictures folder, which may not exist.
             Ui.OnNextDialog(files =>
             {
-                Label label = Ui.Find<Label>(files, l => l.Text == "File name:");
-                Ui.Find<ComboBox>(files, c => Math.Abs(c.Top - label.Top) < 8).Text = "\"" + string.Join("\" \"", pictures) + "\"";
-                Ui.Click(files, "Open");
+                Type(files, folder);
+                Ui.OnNextDialog(inFolder => Type(inFolder, "\"" + string.Join("\" \"", pictures) + "\""));
             });
             dialog.GetType().GetMethod("AddImages", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(dialog, null);
             Assert.Equal(3, Ui.Field<FlowLayoutPanel>(dialog, "thumbspanel").Controls.Count);
