@@ -93,25 +93,29 @@ namespace ColorToAlpha
                 PdnRegion pdnRegion = EnvironmentParameters.GetSelection(srcArgs.Bounds);
                 // The mask covers the whole selection and is built once, on the first Render call
                 // after the settings change. Later calls for other rectangles only blur and
-                // composite from it.
-                if (changed && tempSurface != null)
+                // composite from it. Render runs on several threads at once, so the others wait
+                // here until the first has built it.
+                lock (blurEffect)
                 {
-                    tempSurface.Dispose();
-                    tempSurface = null;
-                }
-                if (tempSurface == null)
-                {
-                    Rectangle[] srcRects = pdnRegion.GetRegionScansInt();
-                    tempSurface = new Surface(srcArgs.Size);
-                    temp = new RenderArgs(tempSurface);
+                    if (changed && tempSurface != null)
+                    {
+                        tempSurface.Dispose();
+                        tempSurface = null;
+                    }
+                    if (tempSurface == null)
+                    {
+                        Rectangle[] srcRects = pdnRegion.GetRegionScansInt();
+                        tempSurface = new Surface(srcArgs.Size);
+                        temp = new RenderArgs(tempSurface);
 
-                    // All selection scans are drawn here, not just this call's rois, because the
-                    // blur of one rectangle reads pixels outside it.
-                    RenderAlpha(parameters, tempSurface, srcArgs, srcRects, 0, srcRects.Length);
-                    changed = false;
-                    // The blur reads from temp and writes into dstArgs. The loop below then treats
-                    // the destination's red channel as the blurred alpha.
-                    blurEffect.SetRenderInfo(blurToken, dstArgs, temp);
+                        // All selection scans are drawn here, not just this call's rois, because
+                        // the blur of one rectangle reads pixels outside it.
+                        RenderAlpha(parameters, tempSurface, srcArgs, srcRects, 0, srcRects.Length);
+                        changed = false;
+                        // The blur reads from temp and writes into dstArgs. The loop below then
+                        // treats the destination's red channel as the blurred alpha.
+                        blurEffect.SetRenderInfo(blurToken, dstArgs, temp);
+                    }
                 }
                 blurEffect.Render(rois, startIndex, length);
                 for (int i = startIndex; i < (startIndex + length); i++)
@@ -144,8 +148,8 @@ namespace ColorToAlpha
                                 a = (byte)(255 - a);
                             }
 
-                            // dstPtr only moves forward inside the selection, yet it is read only
-                            // for the write. Colour is read again through the x, y indexers.
+                            // dstPtr is used only for the write and moves on at every pixel.
+                            // Colour is read again through the x, y indexers.
                             if (pdnRegion.IsVisible(x, y))
                             {
                                 byte newR = Utility.ClampToByte(r);
@@ -154,8 +158,8 @@ namespace ColorToAlpha
                                 byte newA = Utility.ClampToByte(a);
                                 col = ColorBgra.FromBgra(newB, newG, newR, newA);
                                 *dstPtr = col;
-                                ++dstPtr;
                             }
+                            ++dstPtr;
                         }
                     }
                 }

@@ -621,7 +621,7 @@ namespace LocalContrast
               int V = Protect;
               if (V < 5)
               {
-                O1 = (5 - V) * 20 / 100;
+                O1 = (5 - V) * 20 / 100.0;
               }
               int O = 0;
               if (V > 5)
@@ -685,9 +685,9 @@ namespace LocalContrast
               Unblur = ColorBgra.FromBgra(B, G, R, origA);
 
               *pDest = Unblur;
-              ++pSrc;
-              ++pDest;
               }
+            ++pSrc;
+            ++pDest;
 
             }
           }

@@ -114,9 +114,11 @@ namespace ShadowHighlight
                                 float sh_adj = (Shadows / 100.0f);
                                 float hs = Hsaturation / 100.0f;
                                 float ss = Ssaturation / 100.0f;
-                                float Lb = r1 * (Redvalue / 100.0f) / I;
-                                float Lg = g1 * (Greenvalue / 100.0f) / I;
-                                float Lr = b1 * (Bluevalue / 100.0f) / I;
+                                // A black blurred pixel (I = 0) counts as grey, so each channel then
+                                // weighs its plain weight.
+                                float Lb = I == 0 ? Redvalue / 100.0f : r1 * (Redvalue / 100.0f) / I;
+                                float Lg = I == 0 ? Greenvalue / 100.0f : g1 * (Greenvalue / 100.0f) / I;
+                                float Lr = I == 0 ? Bluevalue / 100.0f : b1 * (Bluevalue / 100.0f) / I;
                                 float Background = (r + g + b) / 3.0f;
                                 var BL = I - Background;
                                 // Slevels pulls the background toward the blurred mean: at 75,
@@ -145,21 +147,21 @@ namespace ShadowHighlight
                                 float j1 = r * B - i11;
                                 float k1 = i11 + j1 * ss;
                                 float l1 = r + (r - Background) * ss * d1 * L * (B - 1);
-                                // The ratios s, s2 and s3 divide by the source channel, so a zero
-                                // channel yields infinity or NaN before clamping.
-                                var s = (k1 * HighlightB + l1 * (1.0f - HighlightB)) / r;
+                                // s, s2 and s3 are the channels' new values, not ratios to the source
+                                // channel, so a zero channel is lifted like any other.
+                                var s = k1 * HighlightB + l1 * (1.0f - HighlightB);
 
                                 float i12 = g + Background * (B - 1);
                                 float j2 = g * B - i12;
                                 float k2 = i12 + j2 * ss;
                                 float l2 = g + (g - Background) * ss * d1 * L * (B - 1);
-                                var s2 = (k2 * HighlightB + l2 * (1.0f - HighlightB)) / g;
+                                var s2 = k2 * HighlightB + l2 * (1.0f - HighlightB);
 
                                 float i13 = b + Background * (B - 1);
                                 float j3 = b * B - i13;
                                 float k3 = i13 + j3 * ss;
                                 float l3 = b + (b - Background) * ss * d1 * L * (B - 1);
-                                var s3 = (k3 * HighlightB + l3 * (1.0f - HighlightB)) / b;
+                                var s3 = k3 * HighlightB + l3 * (1.0f - HighlightB);
 
 
                                 float T_2 = 1.0f + (100.0f - hl) * 2.0f / 100.0f;
@@ -173,23 +175,23 @@ namespace ShadowHighlight
                                 float Hl = 255.0f - Background;
                                 float HCx = Hl * HC - Hl;
 
-                                float A1 = Background - (Background - r * s) * hs * d2 * L;
+                                float A1 = Background - (Background - s) * hs * d2 * L;
                                 float B1 = HCx + Background - A1;
-                                // C1 divides by A1, which reaches zero when the saturation-scaled
-                                // channel equals the background exactly.
-                                float C1 = 1.0f - B1 / A1;
+                                // C1 divides by A1, which is zero in a black area; the highlight step
+                                // then leaves the channel as it is.
+                                float C1 = A1 == 0 ? 1.0f : 1.0f - B1 / A1;
 
-                                float A2 = Background - (Background - g * s2) * hs * d2 * L;
+                                float A2 = Background - (Background - s2) * hs * d2 * L;
                                 float B2 = HCx + Background - A2;
-                                float C2 = 1.0f - B2 / A2;
+                                float C2 = A2 == 0 ? 1.0f : 1.0f - B2 / A2;
 
-                                float A3 = Background - (Background - b * s3) * hs * d2 * L;
+                                float A3 = Background - (Background - s3) * hs * d2 * L;
                                 float B3 = HCx + Background - A3;
-                                float C3 = 1.0f - B3 / A3;
+                                float C3 = A3 == 0 ? 1.0f : 1.0f - B3 / A3;
 
-                                var Sw = r * s * C1;
-                                var Sw2 = g * s2 * C2;
-                                var Sw3 = b * s3 * C3;
+                                var Sw = s * C1;
+                                var Sw2 = s2 * C2;
+                                var Sw3 = s3 * C3;
 
                                 // ClampToByte brings the float results back into 0 to 255.
                                 byte nR = Utility.ClampToByte(Sw);
@@ -199,13 +201,9 @@ namespace ShadowHighlight
                                 srcPixel = ColorBgra.FromBgra(nB, nG, nR, a1);
            
                                 *detail = srcPixel;
-                                
-                                // src and detail only advance for selected pixels, so after an
-                                // unselected pixel detail points behind x and later results land
-                                // on the wrong column.
-                                src++;
-                                detail++;
                             }
+                            src++;
+                            detail++;
                         }
                     }
                 }

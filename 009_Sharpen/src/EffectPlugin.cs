@@ -265,9 +265,9 @@ namespace Sharpen_
 							
 			  				B = ColorBgra.FromBgra(B1, G1, R1, Alpha);
 			  				*dstptr = B;
-			  				n++;
-			  				dstptr++;
 		  				}
+		  				n++;
+		  				dstptr++;
                      }
 				}
             }

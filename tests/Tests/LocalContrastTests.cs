@@ -52,5 +52,36 @@ namespace Tests
             dialog.Close();
             Assert.Equal(new[] { 20, 60, 5 }, new[] { token.Amount, token.Radius, token.Protect });
         }
+
+        [Fact]
+        public void EachSelectedPixelStaysInItsColumn()
+        {
+            EffectPlugin effect = new EffectPlugin();
+            var dialog = Ui.OpenDialog(effect);
+            Ui.Field<NumericUpDown>(dialog, "AmountUpDown").Value = 80;
+            Ui.Field<NumericUpDown>(dialog, "RadiusUpDown").Value = 10;
+            Surface src = Photo();
+            Surface whole = Ui.Render(effect, dialog.EffectToken, src);
+            Ui.Select(effect, new Rectangle(10, 0, 50, 60));
+            Surface part = Ui.Render(effect, dialog.EffectToken, src);
+            dialog.Close();
+            for (int x = 10; x < 60; x++) Assert.Equal(whole[x, 30], part[x, 30]);
+        }
+
+        [Fact]
+        public void SmoothingBelowFiveLetsMoreContrastThroughNearWhite()
+        {
+            EffectPlugin effect = new EffectPlugin();
+            var dialog = Ui.OpenDialog(effect);
+            Ui.Field<NumericUpDown>(dialog, "AmountUpDown").Value = 80;
+            Ui.Field<NumericUpDown>(dialog, "RadiusUpDown").Value = 10;
+            Surface src = Ui.Picture(60, 60, (x, y) => x >= 20 && x < 40 && y >= 20 && y < 40
+                ? Color.FromArgb(240, 240, 240) : Color.FromArgb(220, 220, 220));
+            Surface five = Ui.Render(effect, dialog.EffectToken, src);
+            Ui.Field<NumericUpDown>(dialog, "ProtectUpDown").Value = 2;
+            Surface two = Ui.Render(effect, dialog.EffectToken, src);
+            dialog.Close();
+            Assert.True(two[30, 30].R > five[30, 30].R, two[30, 30].R + " against " + five[30, 30].R);
+        }
     }
 }

@@ -47,5 +47,36 @@ namespace Tests
             dialog.Close();
             Assert.True(dst[35, 10].GetIntensityByte() < src[35, 10].GetIntensityByte());
         }
+
+        [Fact]
+        public void EachSelectedPixelStaysInItsColumn()
+        {
+            EffectPlugin effect = new EffectPlugin();
+            var dialog = Ui.OpenDialog(effect);
+            Surface src = Picture();
+            Surface whole = Ui.Render(effect, dialog.EffectToken, src);
+            Ui.Select(effect, new Rectangle(10, 0, 30, 20));
+            Surface part = Ui.Render(effect, dialog.EffectToken, src);
+            dialog.Close();
+            for (int x = 10; x < 40; x++) Assert.Equal(whole[x, 10], part[x, 10]);
+        }
+
+        [Fact]
+        public void AZeroChannelOrABlackBackgroundIsLiftedLikeItsNeighbours()
+        {
+            EffectPlugin effect = new EffectPlugin();
+            var dialog = Ui.OpenDialog(effect);
+            Ui.Field<NumericUpDown>(dialog, "Ssaturation").Value = 0;
+            Surface pure = Ui.Render(effect, dialog.EffectToken, Ui.Picture(20, 20, (x, y) => Color.FromArgb(80, 0, 0)));
+            Surface near = Ui.Render(effect, dialog.EffectToken, Ui.Picture(20, 20, (x, y) => Color.FromArgb(80, 1, 1)));
+            Assert.InRange(pure[10, 10].G, near[10, 10].G - 5, near[10, 10].G);
+            Assert.Equal(pure[10, 10].G, pure[10, 10].B);
+
+            // A faint speck on black: its blurred surroundings are black.
+            Surface speck = Ui.Render(effect, dialog.EffectToken, Ui.Picture(40, 40, (x, y) => x == 20 && y == 20 ? Color.FromArgb(2, 2, 2) : Color.Black));
+            dialog.Close();
+            Assert.True(speck[20, 20].R >= 2, "the speck keeps or gains its light, not " + speck[20, 20].R);
+            Assert.Equal(0, speck[5, 5].R);
+        }
     }
 }

@@ -81,6 +81,12 @@ namespace Tests
             return dst;
         }
 
+        /// <summary>Sets the selection the effect renders within, as the host does.</summary>
+        public static void Select(Effect effect, Rectangle selection)
+        {
+            effect.EnvironmentParameters = new EffectEnvironmentParameters(default(ColorBgra), default(ColorBgra), 2.0f, new PdnRegion(selection), null);
+        }
+
         /// <summary>The dialog as the host shows it (loaded), with its token.</summary>
         public static EffectConfigDialog OpenDialog(Effect effect)
         {
