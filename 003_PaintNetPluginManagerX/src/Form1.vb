@@ -18,10 +18,11 @@ Public Class Form1
         Dim regKey As RegistryKey
         Dim installDir As String
         Dim regError As String = ""
-        regKey = Registry.LocalMachine.OpenSubKey("Software\Paint.Net", True)
+        regKey = Registry.LocalMachine.OpenSubKey("Software\Paint.Net")
         If regKey IsNot Nothing Then
             regKey.GetValue("TARGETDIR")
             installDir = CStr(regKey.GetValue("TARGETDIR"))
+            regKey.Close()
         End If
         ' VB treats Nothing as equal to "", so a missing key or a missing TARGETDIR value both
         ' fall through to the config file, then to the default path.
@@ -86,17 +87,19 @@ Public Class Form1
     End Sub
     ''' <summary>
     ''' Paths are joined by plain concatenation. The default path already ends in a backslash,
-    ''' giving a doubled separator that Windows path handling accepts. GetFiles throws if the folder
-    ''' is missing.
+    ''' giving a doubled separator that Windows path handling accepts. A missing folder lists
+    ''' nothing.
     ''' </summary>
     Private Sub BuildLists1()
         Dim FiletypeDir As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(installationdirectory & "\FileTypes\")
         Dim fileLoc As System.IO.FileInfo
 
         'add file names to listbox1
-        For Each fileLoc In FiletypeDir.GetFiles("*.dll")
-            ListBox1.Items.Add(fileLoc.Name)
-        Next
+        If FiletypeDir.Exists Then
+            For Each fileLoc In FiletypeDir.GetFiles("*.dll")
+                ListBox1.Items.Add(fileLoc.Name)
+            Next
+        End If
         'change groupbox1 text to reflect number of items in list
         Count1 = ListBox1.Items.Count
         GroupBox1.Text = "File Types Installed = " & Count1
@@ -107,9 +110,11 @@ Public Class Form1
         Dim fileLoc As System.IO.FileInfo
 
         'add files names to listbox2
-        For Each fileLoc In EffectDir.GetFiles("*.dll")
-            ListBox2.Items.Add(fileLoc.Name)
-        Next
+        If EffectDir.Exists Then
+            For Each fileLoc In EffectDir.GetFiles("*.dll")
+                ListBox2.Items.Add(fileLoc.Name)
+            Next
+        End If
         'change groupbox2's text to reflect number of items in list
         Count2 = ListBox3.Items.Count
         GroupBox2.Text = "Effects Installed = " & Count2
@@ -119,9 +124,11 @@ Public Class Form1
         Dim FiletypeDir As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(CurDir() & "\FileTypes\")
         Dim fileLoc As System.IO.FileInfo
         'add file names to listbox4
-        For Each fileLoc In FiletypeDir.GetFiles("*.dll")
-            ListBox4.Items.Add(fileLoc.Name)
-        Next
+        If FiletypeDir.Exists Then
+            For Each fileLoc In FiletypeDir.GetFiles("*.dll")
+                ListBox4.Items.Add(fileLoc.Name)
+            Next
+        End If
         'change groupbox4 text to reflect number of items in list
         Count4 = ListBox4.Items.Count
         GroupBox4.Text = "File Types Available = " & Count4
@@ -131,28 +138,30 @@ Public Class Form1
         Dim EffectDir As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(CurDir() & "\Effects\")
         Dim fileLoc As System.IO.FileInfo
         'add files names to listbox3
-        For Each fileLoc In EffectDir.GetFiles("*.dll")
-            ListBox3.Items.Add(fileLoc.Name)
-        Next
+        If EffectDir.Exists Then
+            For Each fileLoc In EffectDir.GetFiles("*.dll")
+                ListBox3.Items.Add(fileLoc.Name)
+            Next
+        End If
         'change groupbox3's text to reflect number of items in list
         Count3 = ListBox2.Items.Count
         GroupBox3.Text = "Effects Available = " & Count3
 
     End Sub
     ''' <summary>
-    ''' This overwrites the descriptive titles set by the builders with the bare count only.
+    ''' Titles each box with what its list holds and how many.
     ''' </summary>
     Private Sub RecountLists()
         ListBox1.Refresh()
         ListBox2.Refresh()
         ListBox3.Refresh()
         ListBox4.Refresh()
-        GroupBox1.Text = ListBox1.Items.Count
+        GroupBox1.Text = "File Types Installed = " & ListBox1.Items.Count
         ' In the designer, GroupBox2 contains ListBox3 and GroupBox3 contains ListBox2, so these
         ' crossed pairs give each box the count of the list it holds.
-        GroupBox2.Text = ListBox3.Items.Count
-        GroupBox3.Text = ListBox2.Items.Count
-        GroupBox4.Text = ListBox4.Items.Count
+        GroupBox2.Text = "Effects Available = " & ListBox3.Items.Count
+        GroupBox3.Text = "Effects Installed = " & ListBox2.Items.Count
+        GroupBox4.Text = "File Types Available = " & ListBox4.Items.Count
     End Sub
 
     ''' <summary>
@@ -164,9 +173,15 @@ Public Class Form1
         If ListBox1.SelectedItem Is Nothing Then Exit Sub
         Dim filetype As String = ListBox1.SelectedItem.ToString
         '>>Uninstall filetype<<
-        System.IO.File.Move(installationdirectory & "\FileTypes\" & filetype, CurDir() & "\FileTypes\" & filetype)
+        ' A plugin that is in use, already at the target or behind missing rights stays
+        ' where it was, and the check below tells the user.
+        Try
+            System.IO.File.Move(installationdirectory & "\FileTypes\" & filetype, CurDir() & "\FileTypes\" & filetype)
+        Catch ex As System.IO.IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
 
-        If System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) Then
+        If System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) AndAlso Not System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) Then
             '> move listbox item from listbox1 to listbox4 if above is a sucess <
             ListBox4.Items.Add(filetype)
             ' Remove matches by value, so with duplicate names only the first match is removed.
@@ -187,8 +202,12 @@ Public Class Form1
         If ListBox2.SelectedItem Is Nothing Then Exit Sub
         Dim effect As String = ListBox2.SelectedItem.ToString
         '>> uninstall Effect<<
-        System.IO.File.Move(installationdirectory & "\Effects\" & effect, CurDir() & "\Effects\" & effect)
-        If System.IO.File.Exists(CurDir() & "\Effects\" & effect) Then
+        Try
+            System.IO.File.Move(installationdirectory & "\Effects\" & effect, CurDir() & "\Effects\" & effect)
+        Catch ex As System.IO.IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+        If System.IO.File.Exists(CurDir() & "\Effects\" & effect) AndAlso Not System.IO.File.Exists(installationdirectory & "\Effects\" & effect) Then
             '> move listbox item from listbox2 to listbox3 if above is a sucess <
             ListBox3.Items.Add(effect)
             ListBox2.Items.Remove(effect)
@@ -209,8 +228,12 @@ Public Class Form1
         If ListBox4.SelectedItem Is Nothing Then Exit Sub
         Dim filetype As String = ListBox4.SelectedItem.ToString
         '>> Install filetype <<
-        System.IO.File.Move(CurDir() & "\FileTypes\" & filetype, installationdirectory & "\FileTypes\" & filetype)
-        If System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) Then
+        Try
+            System.IO.File.Move(CurDir() & "\FileTypes\" & filetype, installationdirectory & "\FileTypes\" & filetype)
+        Catch ex As System.IO.IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+        If System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) AndAlso Not System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) Then
             '> movelistbox item from listbox4 to listbox1 if above is a sucess <
             ListBox4.Items.Remove(filetype)
             ListBox1.Items.Add(filetype)
@@ -231,8 +254,12 @@ Public Class Form1
         If ListBox3.SelectedItem Is Nothing Then Exit Sub
         Dim effect As String = ListBox3.SelectedItem.ToString
         '>> Install Effect <<
-        System.IO.File.Move(CurDir() & "\Effects\" & effect, installationdirectory & "\Effects\" & effect)
-        If System.IO.File.Exists(installationdirectory & "\Effects\" & effect) Then
+        Try
+            System.IO.File.Move(CurDir() & "\Effects\" & effect, installationdirectory & "\Effects\" & effect)
+        Catch ex As System.IO.IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+        If System.IO.File.Exists(installationdirectory & "\Effects\" & effect) AndAlso Not System.IO.File.Exists(CurDir() & "\Effects\" & effect) Then
             '>move listbox item from listbox3 to listbox2 if above is a sucess<
             ListBox3.Items.Remove(effect)
             ListBox2.Items.Add(effect)
@@ -255,9 +282,11 @@ Public Class Form1
 
     ''' <summary>
     ''' Clearing the other three lists leaves at most one selection across the form, so each arrow
-    ''' button acts only on a choice made in its own list.
+    ''' button acts only on a choice made in its own list. A list that has just been cleared clears
+    ''' nothing, so the choice that cleared it stays.
     ''' </summary>
     Private Sub ListBox1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBox1.SelectedIndexChanged
+        If ListBox1.SelectedIndex = -1 Then Exit Sub
         ListBox2.ClearSelected()
         ListBox3.ClearSelected()
         ListBox4.ClearSelected()
@@ -265,18 +294,21 @@ Public Class Form1
     End Sub
 
     Private Sub ListBox2_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBox2.SelectedIndexChanged
+        If ListBox2.SelectedIndex = -1 Then Exit Sub
         ListBox1.ClearSelected()
         ListBox3.ClearSelected()
         ListBox4.ClearSelected()
     End Sub
 
     Private Sub ListBox4_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBox4.SelectedIndexChanged
+        If ListBox4.SelectedIndex = -1 Then Exit Sub
         ListBox2.ClearSelected()
         ListBox3.ClearSelected()
         ListBox1.ClearSelected()
     End Sub
 
     Private Sub ListBox3_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBox3.SelectedIndexChanged
+        If ListBox3.SelectedIndex = -1 Then Exit Sub
         ListBox2.ClearSelected()
         ListBox1.ClearSelected()
         ListBox4.ClearSelected()

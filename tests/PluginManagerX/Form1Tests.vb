@@ -49,6 +49,24 @@ Public Class Form1Tests
         Return String.Join(",", list.ToArray())
     End Function
 
+    ''' <summary>Closes the next modal box once it shows and keeps its title.</summary>
+    Private Shared Function CloseNextBox() As Func(Of String)
+        Dim title As String = Nothing
+        Dim timer As New Timer()
+        timer.Interval = 100
+        AddHandler timer.Tick, Sub()
+                                   For Each open As Form In New ArrayList(Application.OpenForms)
+                                       If open.Modal Then
+                                           timer.Stop()
+                                           title = open.Text
+                                           open.Close()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Return Function() title
+    End Function
+
     Private Shared Sub MoveSelected(ByVal form As Form1, ByVal list As String, ByVal item As String, ByVal button As String)
         Part(Of ListBox)(form, list).SelectedItem = item
         Part(Of Button)(form, button).PerformClick()
@@ -62,10 +80,10 @@ Public Class Form1Tests
         Assert.Equal("b.dll,c.dll", Items(form, "ListBox2"))
         Assert.Equal("", Items(form, "ListBox3"))
         Assert.Equal("d.dll", Items(form, "ListBox4"))
-        Assert.Equal("1", Part(Of GroupBox)(form, "GroupBox1").Text)
-        Assert.Equal("2", Part(Of GroupBox)(form, "GroupBox3").Text)
-        Assert.Equal("0", Part(Of GroupBox)(form, "GroupBox2").Text)
-        Assert.Equal("1", Part(Of GroupBox)(form, "GroupBox4").Text)
+        Assert.Equal("File Types Installed = 1", Part(Of GroupBox)(form, "GroupBox1").Text)
+        Assert.Equal("Effects Installed = 2", Part(Of GroupBox)(form, "GroupBox3").Text)
+        Assert.Equal("Effects Available = 0", Part(Of GroupBox)(form, "GroupBox2").Text)
+        Assert.Equal("File Types Available = 1", Part(Of GroupBox)(form, "GroupBox4").Text)
         form.Close()
     End Sub
 
@@ -80,7 +98,7 @@ Public Class Form1Tests
         Assert.True(File.Exists(Path.Combine(working, "FileTypes", "a.dll")))
         Assert.False(File.Exists(Path.Combine(editor, "FileTypes", "a.dll")))
         Assert.Equal("a.dll,d.dll", Items(form, "ListBox4"))
-        Assert.Equal("2", Part(Of GroupBox)(form, "GroupBox4").Text)
+        Assert.Equal("File Types Available = 2", Part(Of GroupBox)(form, "GroupBox4").Text)
 
         MoveSelected(form, "ListBox4", "d.dll", "filein")
         Assert.True(File.Exists(Path.Combine(editor, "FileTypes", "d.dll")))
@@ -89,7 +107,7 @@ Public Class Form1Tests
         MoveSelected(form, "ListBox2", "c.dll", "effectun")
         Assert.True(File.Exists(Path.Combine(working, "Effects", "c.dll")))
         Assert.Equal("c.dll", Items(form, "ListBox3"))
-        Assert.Equal("1", Part(Of GroupBox)(form, "GroupBox2").Text)
+        Assert.Equal("Effects Available = 1", Part(Of GroupBox)(form, "GroupBox2").Text)
 
         MoveSelected(form, "ListBox3", "c.dll", "effectin")
         Assert.True(File.Exists(Path.Combine(editor, "Effects", "c.dll")))
@@ -98,26 +116,51 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub AChoiceInAnotherListReplacesTheFirstAndItsArrowMovesIt()
+        Dim form As New Form1()
+        form.Show()
+        Part(Of ListBox)(form, "ListBox1").SelectedItem = "a.dll"
+        MoveSelected(form, "ListBox4", "d.dll", "filein")
+        Assert.True(File.Exists(Path.Combine(editor, "FileTypes", "d.dll")))
+        Assert.Equal("a.dll,d.dll", Items(form, "ListBox1"))
+        form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub APluginThatCannotMoveStaysAndTheUserIsTold()
+        File.WriteAllText(Path.Combine(working, "FileTypes", "a.dll"), "")
+        Dim form As New Form1()
+        form.Show()
+        Dim shown As Func(Of String) = CloseNextBox()
+        MoveSelected(form, "ListBox1", "a.dll", "fileun")
+        Assert.Equal("Error", shown())
+        Assert.True(File.Exists(Path.Combine(editor, "FileTypes", "a.dll")))
+        Assert.Equal("a.dll", Items(form, "ListBox1"))
+        Assert.Equal("a.dll,d.dll", Items(form, "ListBox4"))
+        form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AWorkingFolderWithoutPluginFoldersListsNothingAvailable()
+        Directory.CreateDirectory(Path.Combine(working, "Empty"))
+        Environment.CurrentDirectory = Path.Combine(working, "Empty")
+        Dim form As New Form1()
+        form.Show()
+        Assert.Equal("b.dll,c.dll", Items(form, "ListBox2"))
+        Assert.Equal("", Items(form, "ListBox3"))
+        Assert.Equal("", Items(form, "ListBox4"))
+        form.Close()
+    End Sub
+
+    <Fact>
     Public Sub WithoutTargetDirTheConfigFileNamesTheEditorsFolder()
         Registry.LocalMachine.OpenSubKey("SOFTWARE\Paint.NET", True).DeleteValue("TARGETDIR", False)
         Directory.CreateDirectory(Path.Combine(working, "Config"))
         File.WriteAllText(Path.Combine(working, "Config", "installationfolder.txt"), editor & vbCrLf)
-        Dim notice As String = Nothing
-        Dim timer As New Timer()
-        timer.Interval = 100
-        AddHandler timer.Tick, Sub()
-                                   For Each open As Form In New ArrayList(Application.OpenForms)
-                                       If open.Modal Then
-                                           timer.Stop()
-                                           notice = open.Text
-                                           open.Close()
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
+        Dim notice As Func(Of String) = CloseNextBox()
         Dim form As New Form1()
         form.Show()
-        Assert.Equal("Notice!", notice)
+        Assert.Equal("Notice!", notice())
         Assert.Equal("b.dll,c.dll", Items(form, "ListBox2"))
         form.Close()
     End Sub
