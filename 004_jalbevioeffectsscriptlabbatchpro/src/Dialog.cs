@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Windows.Forms;
 using System.IO;
 using System.Drawing;
@@ -23,6 +24,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         ExecState state;
         List<string> files;
         PictureBox activepb;
+        string outputfolder;
         
         #region token stuff
 
@@ -77,7 +79,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
             {
                 if (abort)
                     break;
-                lblStatus.Text = RenderingImageStatusText.Replace("#1", (i+1).ToString()).Replace("#2", files.Count.ToString());    
+                SetStatusText(RenderingImageStatusText.Replace("#1", (i+1).ToString()).Replace("#2", files.Count.ToString()));
                 
                 string inputFileName = (string)this.thumbspanel.Controls[i].Tag;
                 using (Document doc = FileMan.LoadDocument(null, inputFileName, ref ft, null))
@@ -94,18 +96,23 @@ namespace jalbevio.effects.scriptlab.batchprocessor
                         using (Document doc2 = new Document(doc.Size))
                         {
                             doc2.Layers.Add(new BitmapLayer(dest));
-                            string outputFileName = Path.Combine(this.txtFolder.Text, Path.ChangeExtension(Path.GetFileName(inputFileName), ".png"));
-                            StreamWriter sw = new StreamWriter(outputFileName);
-                            PngFileType pft = new PngFileType();
-                            pft.Save(doc2, sw.BaseStream, pft.CreateDefaultSaveConfigToken(), backsurf, null, false);
-                            sw.Close();
+                            string outputFileName = Path.Combine(this.outputfolder, Path.ChangeExtension(Path.GetFileName(inputFileName), ".png"));
+                            // A PNG picture in the output folder itself is not replaced; its copy
+                            // gets a name of its own.
+                            if (string.Equals(Path.GetFullPath(outputFileName), Path.GetFullPath(inputFileName), StringComparison.OrdinalIgnoreCase))
+                                outputFileName = Path.Combine(this.outputfolder, Path.GetFileNameWithoutExtension(inputFileName) + " - Copy.png");
+                            using (StreamWriter sw = new StreamWriter(outputFileName))
+                            {
+                                PngFileType pft = new PngFileType();
+                                pft.Save(doc2, sw.BaseStream, pft.CreateDefaultSaveConfigToken(), backsurf, null, false);
+                            }
                         }
                     }
                 }
             }
             ResetProgressBarValue();
             
-            lblStatus.Text = "";
+            SetStatusText("");
             state = ExecState.Idle;
             OnFinishedRendering();
         }
@@ -164,8 +171,12 @@ namespace jalbevio.effects.scriptlab.batchprocessor
 
         private void btnOK_Click(object sender, EventArgs e)
         {
+            // One batch at a time: Go! does nothing while images load or render.
+            if (state != ExecState.Idle)
+                return;
             btnCancel.Visible = true;
             state = ExecState.Rendering;
+            outputfolder = txtFolder.Text;
             System.Threading.ThreadStart starter = new System.Threading.ThreadStart(Render);
             System.Threading.Thread thrd= new System.Threading.Thread(starter);
             thrd.Priority = System.Threading.ThreadPriority.AboveNormal;
@@ -246,7 +257,9 @@ namespace jalbevio.effects.scriptlab.batchprocessor
                                     pb.MouseClick += new MouseEventHandler(pb_MouseClick);
                                     pb.Paint += new PaintEventHandler(pb_Paint);
                                     pb.Tag = s;
-                                    Bitmap bmp = new Bitmap(src.CreateAliasedBitmap());
+                                    Bitmap bmp;
+                                    using (Bitmap aliased = src.CreateAliasedBitmap())
+                                        bmp = new Bitmap(aliased);
                                     pb.Image = bmp;
                                     thumbspanel.Controls.Add(pb);
                                 }
@@ -274,6 +287,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         {
             thumbspanel.Controls.Remove(pb);
             files.Remove((string)pb.Tag);
+            pb.Image.Dispose();
             pb.Dispose();
             if (files.Count == 0)
                 thumbspanel.Controls.Add(lblFPinfo);
@@ -281,6 +295,11 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         
         void ClearImages()
         {
+            foreach (PictureBox pb in thumbspanel.Controls.OfType<PictureBox>().ToList())
+            {
+                pb.Image.Dispose();
+                pb.Dispose();
+            }
             thumbspanel.Controls.Clear();
             thumbspanel.Controls.Add(lblFPinfo);
             files.Clear(); 
@@ -305,7 +324,8 @@ namespace jalbevio.effects.scriptlab.batchprocessor
             {
                 long tick = System.DateTime.Now.Ticks;
                 byte val = (byte)((64.0 * Math.Sin(tick * 0.0000002)) + 128);
-                e.Graphics.FillRectangle(new SolidBrush(Color.FromArgb(val, SystemColors.Highlight)), e.ClipRectangle);
+                using (SolidBrush brush = new SolidBrush(Color.FromArgb(val, SystemColors.Highlight)))
+                    e.Graphics.FillRectangle(brush, e.ClipRectangle);
                 Application.DoEvents();
                 ((PictureBox)sender).Invalidate();
             }
@@ -354,6 +374,11 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         void openimageinpaintdotnetmenuitem_Click(object sender, EventArgs e)
         {
             string targetdir = (string)Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Paint.NET", "TARGETDIR", null);
+            if (targetdir == null)
+            {
+                MessageBox.Show(this, "Paint.NET could not be found: its folder is not in the registry.", "ScriptLab Batch Processor", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                return;
+            }
             string paintdotnetexePath = System.IO.Path.Combine(targetdir, "PaintDotNet.exe");
             System.Diagnostics.Process.Start(paintdotnetexePath, "\"" + (string)this.activepb.Tag + "\"");
         }
@@ -364,6 +389,26 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         }
 
 
+
+        private delegate void SetStatusTextCallback(string text);
+        private void SetStatusText(string text)
+        {
+            if (this.InvokeRequired)
+            {
+                try
+                {
+                    this.BeginInvoke(new SetStatusTextCallback(this.SetStatusText), new object[] { text });
+                }
+                catch
+                {
+                    return;
+                }
+            }
+            else
+            {
+                lblStatus.Text = text;
+            }
+        }
 
         #region IScriptLabDialog Members
         

@@ -44,10 +44,9 @@ namespace Tests
             Ui.Click(files, "Open");
         }
 
-        [Fact]
-        public void GoRunsTheScriptOnEveryPictureAndWritesPngCopies()
+        // Three orange and blue pictures in the folder.
+        static string[] Pictures(string folder)
         {
-            string folder = Folder(), output = Folder();
             string[] pictures = new string[3];
             for (int i = 0; i < 3; i++)
             {
@@ -60,40 +59,111 @@ namespace Tests
                     bitmap.Save(pictures[i]);
                 }
             }
-            Dialog dialog = new Dialog(new[] { Script(folder) });
+            return pictures;
+        }
+
+        /// <summary>The dialog with the script and output folder, the pictures added through Add Images.</summary>
+        static Dialog WithPictures(string script, string output, string[] pictures)
+        {
+            Dialog dialog = new Dialog(new[] { script });
             dialog.Show();
             Type(dialog, "txtFolder", output);
-            Button go = Ui.Field<Button>(dialog, "btnOK");
-            Assert.True(go.Enabled);
-
             // The folder first, as the dialog starts in the user's Pictures folder, which may not exist.
             Ui.OnNextDialog(files =>
             {
-                Type(files, folder);
+                Type(files, Path.GetDirectoryName(pictures[0]));
                 Ui.OnNextDialog(inFolder => Type(inFolder, "\"" + string.Join("\" \"", pictures) + "\""));
             });
             dialog.GetType().GetMethod("AddImages", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(dialog, null);
-            Assert.Equal(3, Ui.Field<FlowLayoutPanel>(dialog, "thumbspanel").Controls.Count);
+            return dialog;
+        }
 
-            go.PerformClick();
+        static void WaitUntilIdle(Dialog dialog)
+        {
             DateTime end = DateTime.Now.AddSeconds(60);
             while (Ui.Field<object>(dialog, "state").ToString() != "Idle" && DateTime.Now < end)
             {
                 Application.DoEvents();
                 Thread.Sleep(20);
             }
+        }
+
+        static void AssertRendered(string file)
+        {
+            using (Bitmap result = new Bitmap(file))
+            {
+                Assert.Equal(255, result.GetPixel(2, 5).A);
+                Assert.Equal(Color.FromArgb(230, 150, 90).ToArgb(), result.GetPixel(2, 5).ToArgb());
+                Assert.True(result.GetPixel(37, 5).A < 5, "the blue half turns transparent");
+                Assert.InRange(result.GetPixel(20, 5).A, 20, 235);
+            }
+        }
+
+        [Fact]
+        public void GoRunsTheScriptOnEveryPictureAndWritesPngCopies()
+        {
+            string folder = Folder(), output = Folder();
+            string[] pictures = Pictures(folder);
+            Dialog dialog = WithPictures(Script(folder), output, pictures);
+            Assert.Equal(3, Ui.Field<FlowLayoutPanel>(dialog, "thumbspanel").Controls.Count);
+            Button go = Ui.Field<Button>(dialog, "btnOK");
+            Assert.True(go.Enabled);
+
+            go.PerformClick();
+            WaitUntilIdle(dialog);
             dialog.Close();
 
             foreach (string picture in pictures)
+                AssertRendered(Path.Combine(output, Path.GetFileName(picture)));
+        }
+
+        [Fact]
+        public void GoPressedTwiceRendersOffTheWindowsThreadAndKeepsThePicturesInTheOutputFolder()
+        {
+            string folder = Folder();
+            string[] pictures = Pictures(folder);
+            byte[] original = File.ReadAllBytes(pictures[0]);
+            Dialog dialog = WithPictures(Script(folder), folder, pictures);
+            // The rendering thread must leave the window's controls to the window's thread.
+            Control.CheckForIllegalCrossThreadCalls = true;
+            try
             {
-                using (Bitmap result = new Bitmap(Path.Combine(output, Path.GetFileName(picture))))
-                {
-                    Assert.Equal(255, result.GetPixel(2, 5).A);
-                    Assert.Equal(Color.FromArgb(230, 150, 90).ToArgb(), result.GetPixel(2, 5).ToArgb());
-                    Assert.True(result.GetPixel(37, 5).A < 5, "the blue half turns transparent");
-                    Assert.InRange(result.GetPixel(20, 5).A, 20, 235);
-                }
+                Ui.Field<Button>(dialog, "btnOK").PerformClick();
+                Ui.Field<Button>(dialog, "btnOK").PerformClick();
+                WaitUntilIdle(dialog);
             }
+            finally
+            {
+                Control.CheckForIllegalCrossThreadCalls = false;
+            }
+            dialog.Close();
+
+            Assert.Equal(original, File.ReadAllBytes(pictures[0]));
+            foreach (string picture in pictures)
+                AssertRendered(Path.Combine(folder, Path.GetFileNameWithoutExtension(picture) + " - Copy.png"));
+        }
+
+        [Fact]
+        public void OpenInTheEditorWithoutItsFolderInTheRegistrySaysSo()
+        {
+            object target = Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Paint.NET", "TARGETDIR", null);
+            using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Paint.NET"))
+                key.DeleteValue("TARGETDIR", false);
+            Dialog dialog = new Dialog(new string[0]);
+            dialog.Show();
+            string shown = null;
+            Ui.OnNextDialog(box => { shown = Ui.Field<string>(box, "msgbox_text"); box.Close(); });
+            try
+            {
+                dialog.GetType().GetMethod("openimageinpaintdotnetmenuitem_Click", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+                    .Invoke(dialog, new object[] { null, EventArgs.Empty });
+            }
+            finally
+            {
+                if (target != null) Microsoft.Win32.Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Paint.NET", "TARGETDIR", target);
+                dialog.Close();
+            }
+            Assert.Contains("could not be found", shown);
         }
 
         [Fact]
