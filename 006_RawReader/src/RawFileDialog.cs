@@ -49,6 +49,7 @@ namespace RawReader
         private dcraw.FilterInfo filterInfo;
         private bool needUpdate;
         private bool needClose;
+        private DialogResult closeResult;
 
         /// <summary>
         /// Designer-only constructor: it leaves filterInfo unset and starts no load.
@@ -80,9 +81,10 @@ namespace RawReader
             filterInfo.whiteBalance = dcraw.WhiteBalance.Camera;
             filterInfo.quality = dcraw.Quality.Adaptive;
 
-            // read all data from the stream, oops!
+            // read all data from the stream, oops! A read may return fewer bytes than asked.
             byte[] data = new byte[stream.Length];
-            stream.Read(data, 0, (int)stream.Length);
+            for (int read = 0, n = 1; read < data.Length && n > 0; read += n)
+                n = stream.Read(data, read, data.Length - read);
 
             // setup the background workers
             loader.DoWork += new DoWorkEventHandler(OnLoaderDoWork);
@@ -536,6 +538,7 @@ namespace RawReader
         {
             if (needClose)
             {
+                DialogResult = closeResult;
                 Close();
             }
             else
@@ -563,6 +566,7 @@ namespace RawReader
         {
             if (needClose)
             {
+                DialogResult = closeResult;
                 Close();
             }
             else
@@ -612,8 +616,11 @@ namespace RawReader
                     }
                     bmp.UnlockBits(bitmapData);
 
-                    // put the processed image format to the preview box
+                    // put the processed image format to the preview box, and free the one before
+                    Image shown = previewImage.Image;
                     previewImage.Image = bmp;
+                    if (shown != null)
+                        shown.Dispose();
 
                     // see if we've received a request to update image during last update cycle
                     if (needUpdate)
@@ -627,8 +634,9 @@ namespace RawReader
 
         private void OnFormClosing(object sender, FormClosingEventArgs e)
         {
-            // The completion handlers check needClose and call Close again. By then both workers
-            // are idle, so the close goes through and FreeImage never runs under a worker.
+            // The completion handlers check needClose and close again with the result asked for
+            // here. By then both workers are idle, so the close goes through and FreeImage never
+            // runs under a worker.
             needClose = true;
 
             // if a background thread is running, we'll have to wait until it's done
@@ -640,6 +648,7 @@ namespace RawReader
                 // close is pending.
                 openButton.Enabled = false;
                 cancelButton.Enabled = false;
+                closeResult = DialogResult;
                 e.Cancel = true;
             }
         }

@@ -29,16 +29,19 @@ namespace RawReader
             RawFileDialog fileDialog = new RawFileDialog(input);
 
             // A cancelled dialog returns null, so nothing is opened.
-            if (fileDialog.ShowDialog() != DialogResult.OK)
+            DialogResult result = fileDialog.ShowDialog();
+            fileDialog.Dispose();
+            if (result != DialogResult.OK)
             {
                 return null;
             }
 
             // Reads the whole file into memory, since the decoder takes the file as one byte
-            // array; the int cast limits this to files under 2 GB.
+            // array; a read may return fewer bytes than asked.
             byte[] stream = new byte[input.Length];
             input.Seek(0, SeekOrigin.Begin);
-            input.Read(stream, 0, (int)input.Length);
+            for (int read = 0, n = 1; read < stream.Length && n > 0; read += n)
+                n = input.Read(stream, read, stream.Length - read);
 
             dcraw.IdentifyInfo identifyInfo = new dcraw.IdentifyInfo();
             // Identification failing means the decoder does not recognise the file, so loading
@@ -54,6 +57,7 @@ namespace RawReader
             // The dialog's result is not checked; its Layer must be set before it closes or the
             // next line fails.
             loadFileDialog.ShowDialog();
+            loadFileDialog.Dispose();
 
             // Document size comes from the decoded layer, so the layer fills the canvas exactly.
             PaintDotNet.Document document = new PaintDotNet.Document(loadFileDialog.Layer.Width, loadFileDialog.Layer.Height);

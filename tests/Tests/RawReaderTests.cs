@@ -79,6 +79,44 @@ namespace Tests
             Assert.True(right.B > right.R + 50, "the right half is blue");
         }
 
+        /// <summary>As the user lets go of the slider: the preview is processed again.</summary>
+        static void LetGo(RawFileDialog dialog, string slider)
+        {
+            typeof(ValuePanel).GetMethod("OnValueSet", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+                .Invoke(Ui.Field<ValuePanel>(dialog, slider), null);
+        }
+
+        [Fact]
+        public void EachNewPreviewFreesTheLastAndOpenWhileItIsProcessedStillOpens()
+        {
+            System.Drawing.Image first = null;
+            bool firstFreed = false;
+            WhenPreviewShows(dialog =>
+            {
+                PictureBox preview = Ui.Field<PictureBox>(dialog, "previewImage");
+                first = preview.Image;
+                Ui.Field<ValuePanel>(dialog, "brightnessValue").Value = 20;
+                LetGo(dialog, "brightnessValue");
+                Timer wait = new Timer();
+                wait.Interval = 50;
+                wait.Tick += delegate
+                {
+                    if (preview.Image == first) return;
+                    wait.Stop();
+                    try { firstFreed = first.Width == 0; }
+                    catch (ArgumentException) { firstFreed = true; }
+                    Ui.Field<ValuePanel>(dialog, "blacksValue").Value = 10;
+                    LetGo(dialog, "blacksValue");
+                    Ui.Click(dialog, "Open");
+                };
+                wait.Start();
+            });
+            Document doc = Open(Shot());
+            Assert.True(firstFreed, "the first preview is freed once the next shows");
+            Assert.NotNull(doc);
+            Assert.Equal(new System.Drawing.Size(Dng.Width, Dng.Height), doc.Size);
+        }
+
         [Fact]
         public void CancelOpensNothing()
         {
