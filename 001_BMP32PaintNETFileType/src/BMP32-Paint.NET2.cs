@@ -291,6 +291,9 @@ namespace BMP32_Paint.NET_FileType
 					output.WriteByte(argb.A);
 				}
 			}
+			// The flattened copy and its bitmap are only needed for this save.
+			ra.Bitmap.Dispose();
+			ra.Surface.Dispose();
 		}
 	}
 }

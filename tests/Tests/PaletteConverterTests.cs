@@ -63,6 +63,30 @@ namespace Tests
         }
 
         [Fact]
+        public void AChangeAfterUndoKeepsTheEarlierStepsForUndo()
+        {
+            NewPalette.DoNewPalette();
+            GlobalData.SelectedIndex = 5;
+            Clipboard.SetText("#FFFF0000");
+            new Paste().Run();
+            Clipboard.SetText("#FF0000FF");
+            new Paste().Run();
+            new Undo().Run();
+            Clipboard.SetText("#FF00FF00");
+            new Paste().Run();
+
+            new Undo().Run();
+            Assert.Equal(Red, GlobalData.LoadedPalette.Contents[5]);
+            new Undo().Run();
+            Assert.Equal(Color.White, GlobalData.LoadedPalette.Contents[5]);
+            new Redo().Run();
+            new Redo().Run();
+            Assert.Equal(Color.FromArgb(255, 0, 255, 0), GlobalData.LoadedPalette.Contents[5]);
+            new Redo().Run();
+            Assert.Equal(Color.FromArgb(255, 0, 255, 0), GlobalData.LoadedPalette.Contents[5]);
+        }
+
+        [Fact]
         public void APaletteCellClickSelectsItsIndex()
         {
             NewPalette.DoNewPalette();

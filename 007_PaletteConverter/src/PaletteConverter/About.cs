@@ -21,6 +21,7 @@ namespace PaletteConverter
         {
             AboutBox AB = new AboutBox();
             AB.ShowDialog();
+            AB.Dispose();
         }
     }
 }

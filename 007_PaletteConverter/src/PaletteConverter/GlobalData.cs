@@ -64,11 +64,11 @@ namespace PaletteConverter
         public static int HistoryPos = -1;
         public static void UpdateHistory()
         {
-            // After an undo, a new change clears every snapshot, earlier ones too, so the new
-            // snapshot becomes position 0.
+            // After an undo, a new change drops the snapshots after the current one, so Redo
+            // cannot bring them back; the earlier ones stay for Undo.
             if (HistoryPos < History.Count - 1)//h.lenght-1 is the most future version
             {
-                ResetHistory();
+                History.RemoveRange(HistoryPos + 1, History.Count - HistoryPos - 1);
             }
             // The colours are copied into a new palette so later in-place edits, as in Cut and
             // RandomColour, leave the snapshot untouched.
@@ -149,14 +149,14 @@ namespace PaletteConverter
             ActionLog = ActionLog + DateTime.Now.ToString() + " - ";
             try
             {
-                ActionLog += description;
+                ActionLog += Uri.EscapeDataString(description);
             }
             catch
             {
                 ActionLog += "Failed to add description to crash log.";
             }
-            // Entries are separated by a URL-encoded CR LF, so the log can be placed in a URL
-            // query as it is.
+            // Descriptions are URL-encoded and entries are separated by a URL-encoded CR LF, so
+            // the log can be placed in a URL query as it is.
             ActionLog += "%0D%0A";
         }
         public static string ActionLog = "";

@@ -30,6 +30,7 @@ namespace PaletteConverter
             screenGrab = new Bitmap(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height);
             screenGrabG = Graphics.FromImage(screenGrab);
             screenGrabG.CopyFromScreen(Point.Empty, Point.Empty, screenGrab.Size);
+            screenGrabG.Dispose();
 
             grabColourForm = new Form();
             grabColourForm.StartPosition = FormStartPosition.Manual;
@@ -48,6 +49,8 @@ namespace PaletteConverter
             grabColourForm.MouseMove += new MouseEventHandler(grabColourForm_MouseMove);
 
             grabColourForm.ShowDialog();
+            grabColourForm.Dispose();
+            screenGrab.Dispose();
         }
 
         private Color RolloverColour(MouseEventArgs e)

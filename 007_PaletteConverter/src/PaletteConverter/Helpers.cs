@@ -116,13 +116,12 @@ namespace PaletteConverter
         }
 
         /// <summary>
-        /// The argument is not read; the clipboard text is checked instead. An empty clipboard
-        /// string makes text[0] throw.
+        /// Whether the text is # and six or eight hex digits.
         /// </summary>
         public static bool IsHexColour(string hexcol)
         {
-            if (!Clipboard.ContainsText()) { return false; }
-            string text = Clipboard.GetText().ToUpper();
+            if (string.IsNullOrEmpty(hexcol)) { return false; }
+            string text = hexcol.ToUpper();
             if (text[0] != '#') { return false; }
             text = text.Substring(1);
             if (text.Length != 6 && text.Length != 8) { return false; }

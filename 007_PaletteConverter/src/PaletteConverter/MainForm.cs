@@ -164,10 +164,10 @@ namespace PaletteConverter
             bodyText += "Operating System: " + Environment.OSVersion.ToString() + "%0D%0A";
             bodyText += "Shutting down: " + Environment.HasShutdownStarted.ToString() + "%0D%0A";
             bodyText += "------------------------------------%0D%0A";
-            bodyText += "Source: " + e.Exception.Source + "%0D%0A";
-            bodyText += "Target Site: " + e.Exception.TargetSite + "%0D%0A";
-            bodyText += "Message: " + e.Exception.Message + "%0D%0A";
-            bodyText += "Help Link: " + e.Exception.HelpLink + "%0D%0A";
+            bodyText += "Source: " + Uri.EscapeDataString(e.Exception.Source + "") + "%0D%0A";
+            bodyText += "Target Site: " + Uri.EscapeDataString(e.Exception.TargetSite + "") + "%0D%0A";
+            bodyText += "Message: " + Uri.EscapeDataString(e.Exception.Message) + "%0D%0A";
+            bodyText += "Help Link: " + Uri.EscapeDataString(e.Exception.HelpLink + "") + "%0D%0A";
             bodyText += "------------------------------------%0D%0A";
             bodyText += GlobalData.ActionLog;
 

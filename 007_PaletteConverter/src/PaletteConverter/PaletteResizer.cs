@@ -12,16 +12,18 @@ namespace PaletteConverter
         /// </summary>
         public static int ShowResizeDialog(int oldSize)
         {
-            ResizePalette RP = new ResizePalette();
-            RP.Size = oldSize;
-            if (RP.ShowDialog() == DialogResult.OK)
+            using (ResizePalette RP = new ResizePalette())
             {
-                return RP.Size;
-            }
+                RP.Size = oldSize;
+                if (RP.ShowDialog() == DialogResult.OK)
+                {
+                    return RP.Size;
+                }
 
-            else
-            {
-                return oldSize;
+                else
+                {
+                    return oldSize;
+                }
             }
         }
     }

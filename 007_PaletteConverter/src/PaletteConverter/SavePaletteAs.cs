@@ -25,10 +25,12 @@ namespace PaletteConverter
             SFD.Filter = FormatDirectory.FormatString(true);
             if (SFD.ShowDialog() != DialogResult.OK)
             {
+                SFD.Dispose();
                 return;
             }
             GlobalData.LoadedFile = SFD.FileName;
             GlobalData.LastLoadedFile = SFD.FileName;
+            SFD.Dispose();
             SavePalette.DoSavePalette();
         }
         public void Run()
