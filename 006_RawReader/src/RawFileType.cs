@@ -54,10 +54,13 @@ namespace RawReader
             }
 
             LoadFileDialog loadFileDialog = new LoadFileDialog(identifyInfo.cameraMake, identifyInfo.cameraModel, fileDialog.FilterInfo, stream);
-            // The dialog's result is not checked; its Layer must be set before it closes or the
-            // next line fails.
-            loadFileDialog.ShowDialog();
+            // A picture that cannot be decoded opens nothing; the dialog has said so.
+            DialogResult loaded = loadFileDialog.ShowDialog();
             loadFileDialog.Dispose();
+            if (loaded != DialogResult.OK)
+            {
+                return null;
+            }
 
             // Document size comes from the decoded layer, so the layer fills the canvas exactly.
             PaintDotNet.Document document = new PaintDotNet.Document(loadFileDialog.Layer.Width, loadFileDialog.Layer.Height);

@@ -125,7 +125,7 @@ namespace Tests
         }
 
         [Fact]
-        public void AFileThatIsNoRawPictureSaysSo()
+        public void AFileThatIsNoRawPictureOrIsCutOffSaysSo()
         {
             string path = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".dng");
             File.WriteAllText(path, "no picture here");
@@ -139,6 +139,19 @@ namespace Tests
             Assert.Null(Open(path));
             Assert.Contains("Cannot load image", title);
             Assert.Equal("Cannot get information from stream.", shown);
+
+            // A shot cut off after its header: the camera's data shows, the picture cannot be decoded.
+            byte[] shot = File.ReadAllBytes(Shot());
+            using (FileStream cut = File.Create(path))
+                cut.Write(shot, 0, shot.Length * 6 / 10);
+            shown = null;
+            Ui.OnNextDialog(dialog =>
+            {
+                Ui.OnNextDialog(box => { shown = Ui.Field<string>(box, "msgbox_text"); box.Close(); }, "MessageBoxForm");
+                Ui.Click(dialog, "Open");
+            });
+            Assert.Null(Open(path));
+            Assert.Equal("The picture could not be decoded.", shown);
         }
     }
 }

@@ -15,10 +15,10 @@ namespace Tests
     static class Ui
     {
         /// <summary>
-        /// Runs act on the next modal window (a dialog or a message box) once it has shown for half
-        /// a second, as a file dialog fills itself after it shows.
+        /// Runs act on the next modal window (a dialog or a message box, or only one whose type is
+        /// named) once it has shown for half a second, as a file dialog fills itself after it shows.
         /// </summary>
-        public static void OnNextDialog(Action<Form> act)
+        public static void OnNextDialog(Action<Form> act, string type = null)
         {
             Timer timer = new Timer();
             timer.Interval = 100;
@@ -27,7 +27,7 @@ namespace Tests
             {
                 foreach (Form f in new ArrayList(Application.OpenForms))
                 {
-                    if (f.Modal && f.Visible && ++seen == 5)
+                    if (f.Modal && f.Visible && (type == null || f.GetType().Name == type) && ++seen == 5)
                     {
                         timer.Stop();
                         act(f);
