@@ -60,12 +60,8 @@ namespace Tests
             var dialog = Ui.OpenDialog(effect);
             Ui.Field<NumericUpDown>(dialog, "AmountUpDown").Value = 80;
             Ui.Field<NumericUpDown>(dialog, "RadiusUpDown").Value = 10;
-            Surface src = Photo();
-            Surface whole = Ui.Render(effect, dialog.EffectToken, src);
-            Ui.Select(effect, new Rectangle(10, 0, 50, 60));
-            Surface part = Ui.Render(effect, dialog.EffectToken, src);
+            Ui.AssertSelectedPixelsKeepTheirPlace(effect, dialog.EffectToken, Photo(), new Rectangle(10, 0, 50, 60), 30);
             dialog.Close();
-            for (int x = 10; x < 60; x++) Assert.Equal(whole[x, 30], part[x, 30]);
         }
 
         [Fact]

@@ -53,12 +53,8 @@ namespace Tests
         {
             EffectPlugin effect = new EffectPlugin();
             var dialog = Ui.OpenDialog(effect);
-            Surface src = Picture();
-            Surface whole = Ui.Render(effect, dialog.EffectToken, src);
-            Ui.Select(effect, new Rectangle(10, 0, 30, 20));
-            Surface part = Ui.Render(effect, dialog.EffectToken, src);
+            Ui.AssertSelectedPixelsKeepTheirPlace(effect, dialog.EffectToken, Picture(), new Rectangle(10, 0, 30, 20), 10);
             dialog.Close();
-            for (int x = 10; x < 40; x++) Assert.Equal(whole[x, 10], part[x, 10]);
         }
 
         [Fact]

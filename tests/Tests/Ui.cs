@@ -87,6 +87,18 @@ namespace Tests
             effect.EnvironmentParameters = new EffectEnvironmentParameters(default(ColorBgra), default(ColorBgra), 2.0f, new PdnRegion(selection), null);
         }
 
+        /// <summary>
+        /// Renders once over all and once with the selection; on row y each selected pixel must
+        /// come out as over all.
+        /// </summary>
+        public static void AssertSelectedPixelsKeepTheirPlace(Effect effect, EffectConfigToken token, Surface src, Rectangle selection, int y)
+        {
+            Surface whole = Render(effect, token, src);
+            Select(effect, selection);
+            Surface part = Render(effect, token, src);
+            for (int x = selection.Left; x < selection.Right; x++) Assert.Equal(whole[x, y], part[x, y]);
+        }
+
         /// <summary>The dialog as the host shows it (loaded), with its token.</summary>
         public static EffectConfigDialog OpenDialog(Effect effect)
         {
