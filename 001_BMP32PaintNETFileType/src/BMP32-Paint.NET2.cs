@@ -1,23 +1,12 @@
 using System;
-
-
 using System.Drawing;
-
 using System.Drawing.Imaging;
-
 using System.Drawing.Drawing2D;
-
-
-
-
-
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 
 using PaintDotNet;
-
-
 
 namespace BMP32_Paint.NET_FileType
 {
@@ -89,22 +78,22 @@ namespace BMP32_Paint.NET_FileType
 				
 				Stream inputStream = new MemoryStream(data);
 				
-				header.signature = MyFileType.ReadBMPInt16(inputStream);
+				header.signature = ReadBMPInt16(inputStream);
 				header.fileSize = ReadBMPInt32(inputStream);
 				header.reserved = ReadBMPInt32(inputStream);
 				header.imageOffset = ReadBMPInt32(inputStream);
 				header.imageHeaderSize = ReadBMPInt32(inputStream);
 				header.width = ReadBMPInt32(inputStream);
 				header.height = ReadBMPInt32(inputStream);
-				header.frameCount = MyFileType.ReadBMPInt16(inputStream);
-				header.colorDepth = MyFileType.ReadBMPInt16(inputStream);
+				header.frameCount = ReadBMPInt16(inputStream);
+				header.colorDepth = ReadBMPInt16(inputStream);
 				header.compressionMode = ReadBMPInt32(inputStream);
 				header.imageSize = ReadBMPInt32(inputStream);
 				header.xDPI = ReadBMPInt32(inputStream);
 				header.yDPI = ReadBMPInt32(inputStream);
 				header.predefinedColors = ReadBMPInt32(inputStream);
 				header.importantColors = ReadBMPInt32(inputStream);
-				header.spacer = MyFileType.ReadBMPInt16(inputStream);
+				header.spacer = ReadBMPInt16(inputStream);
 				
 				return header;
 			}
@@ -115,21 +104,16 @@ namespace BMP32_Paint.NET_FileType
 		/// as another in the machine's byte order.
 		/// </summary>
 		[StructLayout(LayoutKind.Explicit)] public struct ByteArray {
-			[FieldOffset(0
-
-)] public byte b1;
+			[FieldOffset(0)] public byte b1;
 			[FieldOffset(1)] public byte b2;
 			[FieldOffset(2)] public byte b3;
 			[FieldOffset(3)] public byte b4;
 		}
 		[StructLayout(LayoutKind.Explicit)] public struct Int32Array {
-			[FieldOffset(0
-
-)] public int i1;
+			[FieldOffset(0)] public int i1;
 		}
 		[StructLayout(LayoutKind.Explicit)] public struct Int16Array {
-			[FieldOffset(0
-)] public short i1;
+			[FieldOffset(0)] public short i1;
 			[FieldOffset(2)] public short i2;
 		}
 
@@ -147,46 +131,46 @@ namespace BMP32_Paint.NET_FileType
 		/// Reinterprets the four bytes as an int through a pointer cast; this requires the project
 		/// to allow unsafe code.
 		/// </summary>
-		public static unsafe MyFileType.Int32Array BytesToInt32(MyFileType.ByteArray input)
+		public static unsafe Int32Array BytesToInt32(ByteArray input)
 		{
-			MyFileType.ByteArray* b1ptr = &input;
-			MyFileType.Int32Array* ipptr = (MyFileType.Int32Array*)b1ptr;
-			return *ipptr;
+			ByteArray* inputPtr = &input;
+			Int32Array* resultPtr = (Int32Array*)inputPtr;
+			return *resultPtr;
 		}
 		
-		public static unsafe MyFileType.ByteArray Int32ToBytes(Int32Array input)
+		public static unsafe ByteArray Int32ToBytes(Int32Array input)
 		{
-			MyFileType.Int32Array* b1ptr = &input;
-			MyFileType.ByteArray* ipptr = (MyFileType.ByteArray*)b1ptr;
-			return *ipptr;
+			Int32Array* inputPtr = &input;
+			ByteArray* resultPtr = (ByteArray*)inputPtr;
+			return *resultPtr;
 		}
 		
-		public static unsafe MyFileType.Int16Array BytesToInt16(MyFileType.ByteArray input)
+		public static unsafe Int16Array BytesToInt16(ByteArray input)
 		{
-			MyFileType.ByteArray* b1ptr = &input;
-			MyFileType.Int16Array* ipptr = (MyFileType.Int16Array*)b1ptr;
-			return *ipptr;
+			ByteArray* inputPtr = &input;
+			Int16Array* resultPtr = (Int16Array*)inputPtr;
+			return *resultPtr;
 		}
 		
-		public static int ReadBMPInt32(System.IO.Stream input)
+		public static int ReadBMPInt32(Stream input)
 		{
-			byte[] int32 = new byte[0x4];
-			input.Read(int32, 0, 4);
+			byte[] bytes = new byte[4];
+			input.Read(bytes, 0, 4);
 			// Little-endian assembly independent of machine byte order; the top byte times
 			// 0x1000000 can wrap to a negative int.
-			return int32[0] + int32[1]*0x100 + int32[2]*0x10000 + int32[3]*0x1000000;
+			return bytes[0] + bytes[1]*0x100 + bytes[2]*0x10000 + bytes[3]*0x1000000;
 		}
 		
-		public static short ReadBMPInt16(System.IO.Stream input)
+		public static short ReadBMPInt16(Stream input)
 		{
-			byte[] int16 = new byte[0x2];
-			input.Read(int16, 0, 2);
+			byte[] bytes = new byte[2];
+			input.Read(bytes, 0, 2);
 			// The sum can exceed 32767, and the cast then wraps it to a negative short.
-			return (short)(int16[0] + int16[1]*0x100);
+			return (short)(bytes[0] + bytes[1]*0x100);
 		}
 
-		// This function is called to do load the file.
-		protected override Document OnLoad(System.IO.Stream input)
+		// This function is called to load the file.
+		protected override Document OnLoad(Stream input)
 		{
 			try
 			{
@@ -194,7 +178,7 @@ namespace BMP32_Paint.NET_FileType
 				// Only 0x36 bytes are read, so the trailing spacer stays zero from the padded
 				// buffer.
 				input.Read(header, 0, 0x36);
-				MyFileType.Bitmap32FileHeader file = MyFileType.Bitmap32FileHeader.FromBytes(header);
+				Bitmap32FileHeader file = Bitmap32FileHeader.FromBytes(header);
 				int width = file.width;
 				int height = file.height;
 				// Rejects non-positive sizes, offsets outside the stream, and pixel data shorter
@@ -230,7 +214,7 @@ namespace BMP32_Paint.NET_FileType
 						bmp.SetPixel(x, y, argb);
 					}
 				}
-				return PaintDotNet.Document.FromImage(bmp);
+				return Document.FromImage(bmp);
 			}
 			catch(Exception ex)
 			{
@@ -238,13 +222,13 @@ namespace BMP32_Paint.NET_FileType
 				// instead of throwing.
 				MessageBox.Show(ex.ToString());
 				Bitmap bmp = new Bitmap(500, 500);
-				return PaintDotNet.Document.FromImage(bmp);
+				return Document.FromImage(bmp);
 			}
 		}
 		
 		public byte[] IntToBytes(int i)
 		{
-			MyFileType.ByteArray b = MyFileType.Int32ToBytes(new Int32Array {i1 = i});
+			ByteArray b = Int32ToBytes(new Int32Array {i1 = i});
 			return new byte[] { b.b1, b.b2, b.b3, b.b4 };
 		}
 
