@@ -198,11 +198,11 @@ namespace ColorToAlpha
 
                             // newBaseAlpha scales the soft edge. With BaseAlpha 0 it is 1; with
                             // BaseAlpha 255 it is 0, and alpha then stays at full source alpha.
-                            float newBaseAlpha = 1f - (float)baseAlpha / 255f;
-                            HsvColor hsl = HsvColor.FromColor(srcRgb.ToColor());
-                            int destHue = hsl.Hue;
-                            int destSat = hsl.Saturation;
-                            int destLuma = srcRgb.GetIntensityByte();
+                            float newBaseAlpha = 1f - baseAlpha / 255f;
+                            HsvColor hsv = HsvColor.FromColor(srcRgb.ToColor());
+                            int srcHue = hsv.Hue;
+                            int srcSat = hsv.Saturation;
+                            int srcLuma = srcRgb.GetIntensityByte();
                             // Hue ends above 359 are clamped. When hueto < huefrom the range wraps
                             // past 0; for example 300..60 gives hueRange 120.
                             if (huefrom > 359) huefrom = 359;
@@ -229,32 +229,31 @@ namespace ColorToAlpha
                             // For a wrapped range, hues are shifted by 360 - huefrom so the range
                             // starts at 0. For example, with 300..60, hue 10 becomes 70.
                             int hueOverlap = (int)((360 - huefrom) * cc3);
-                            int newDestHue = destHue;
-                            newDestHue = newDestHue + hueOverlap;
-                            while (newDestHue > 359)
+                            int newSrcHue = srcHue + hueOverlap;
+                            while (newSrcHue > 359)
                             {
-                                newDestHue = newDestHue - 360;
+                                newSrcHue = newSrcHue - 360;
                             }
                             double firstRange = 360 - huefrom;
                             double secondRange = 360 - hueto;
-                            double destRange = 360 - destHue;
+                            double srcRange = 360 - srcHue;
                             //RANGE
-                            double g1 = hueto + hueOverlap - newDestHue + 1 - .1;
+                            double g1 = hueto + hueOverlap - newSrcHue + 1 - .1;
                             double g2 = (g1 + Math.Abs(g1)) / 2 / g1;
-                            double r10 = (hueto - destHue + 1 - .1) * (1 - cc3) + (firstRange - destRange + 1 - .1) * cc3;
+                            double r10 = (hueto - srcHue + 1 - .1) * (1 - cc3) + (firstRange - srcRange + 1 - .1) * cc3;
                             double r11 = (r10 + Math.Abs(r10)) / 2 / r10;
-                            double r8 = (destHue - huefrom + 1 - .1) * (1 - cc3) + (destRange - secondRange + 1 - .1) * cc3;
+                            double r8 = (srcHue - huefrom + 1 - .1) * (1 - cc3) + (srcRange - secondRange + 1 - .1) * cc3;
                             double r9 = (r8 + Math.Abs(r8)) / 2 / r8;
                             // hueCheckValue, g19 and g33 are 1 when the pixel lies inside the hue,
                             // saturation and brightness ranges and 0 otherwise.
                             double hueCheckValue = g2 * cc3 + r11 * r9 * (1 - cc3);
-                            double g3 = satto - destSat + 1 - .1;
+                            double g3 = satto - srcSat + 1 - .1;
                             double g4 = (g3 + Math.Abs(g3)) / 2 / g3;
-                            double r12 = destSat - satfrom + 1 - .1;
+                            double r12 = srcSat - satfrom + 1 - .1;
                             double r13 = (r12 + Math.Abs(r12)) / 2 / r12;
-                            double g5 = bnessto - destLuma + 1 - .1;
+                            double g5 = bnessto - srcLuma + 1 - .1;
                             double g6 = (g5 + Math.Abs(g5)) / 2 / g5;
-                            double r15 = destLuma - bnessfrom + 1 - .1;
+                            double r15 = srcLuma - bnessfrom + 1 - .1;
                             double r16 = (r15 + Math.Abs(r15)) / 2 / r15;
                             double g19 = g4 * r13;
                             double g33 = g6 * r16;
@@ -406,10 +405,10 @@ namespace ColorToAlpha
             int bnessfrom = token.bnessfrom;
             int bnessto = token.bnessto;
             int Tolerance = token.Tolerance;
-            int newbaseAlpha = token.BaseAlpha;
+            int baseAlpha = token.BaseAlpha;
             // Base alpha is raised by one here, unlike the unfeathered path. With BaseAlpha 0 the
             // factor is then 254/255, not 1.
-            newbaseAlpha++;
+            baseAlpha++;
             bool huebox = token.Huebox;
             bool satbox = token.Satbox;
             bool bnessbox = token.Bnessbox;
@@ -427,11 +426,11 @@ namespace ColorToAlpha
                         ColorBgra srcRgb = srcArgs.Surface[x, y];
                         byte srcA = srcRgb.A;
 
-                        float newBaseAlpha = 1f - (float)newbaseAlpha / 255f;
-                        HsvColor hsl = HsvColor.FromColor(srcRgb.ToColor());
-                        int destHue = hsl.Hue;
-                        int destSat = hsl.Saturation;
-                        int destLuma = srcRgb.GetIntensityByte();
+                        float newBaseAlpha = 1f - baseAlpha / 255f;
+                        HsvColor hsv = HsvColor.FromColor(srcRgb.ToColor());
+                        int srcHue = hsv.Hue;
+                        int srcSat = hsv.Saturation;
+                        int srcLuma = srcRgb.GetIntensityByte();
 
                         if (huefrom > 359) huefrom = 359;
                         if (hueto > 359) hueto = 359;
@@ -449,30 +448,29 @@ namespace ColorToAlpha
                         double u1 = (d + Math.Abs(d)) / 2 / 360;
                         double cc3 = Math.Ceiling(u1);
                         int hueOverlap = (int)((360 - huefrom) * cc3);
-                        int newDestHue = destHue;
-                        newDestHue = newDestHue + hueOverlap;
-                        while (newDestHue > 359)
+                        int newSrcHue = srcHue + hueOverlap;
+                        while (newSrcHue > 359)
                         {
-                            newDestHue = newDestHue - 360;
+                            newSrcHue = newSrcHue - 360;
                         }
                         double firstRange = 360 - huefrom;
                         double secondRange = 360 - hueto;
-                        double destRange = 360 - destHue;
+                        double srcRange = 360 - srcHue;
                         //RANGE
-                        double g1 = hueto + hueOverlap - newDestHue + 1 - .1;
+                        double g1 = hueto + hueOverlap - newSrcHue + 1 - .1;
                         double g2 = (g1 + Math.Abs(g1)) / 2 / g1;
-                        double r10 = (hueto - destHue + 1 - .1) * (1 - cc3) + (firstRange - destRange + 1 - .1) * cc3;
+                        double r10 = (hueto - srcHue + 1 - .1) * (1 - cc3) + (firstRange - srcRange + 1 - .1) * cc3;
                         double r11 = (r10 + Math.Abs(r10)) / 2 / r10;
-                        double r8 = (destHue - huefrom + 1 - .1) * (1 - cc3) + (destRange - secondRange + 1 - .1) * cc3;
+                        double r8 = (srcHue - huefrom + 1 - .1) * (1 - cc3) + (srcRange - secondRange + 1 - .1) * cc3;
                         double r9 = (r8 + Math.Abs(r8)) / 2 / r8;
                         double hueCheckValue = g2 * cc3 + r11 * r9 * (1 - cc3);
-                        double g3 = satto - destSat + 1 - .1;
+                        double g3 = satto - srcSat + 1 - .1;
                         double g4 = (g3 + Math.Abs(g3)) / 2 / g3;
-                        double r12 = destSat - satfrom + 1 - .1;
+                        double r12 = srcSat - satfrom + 1 - .1;
                         double r13 = (r12 + Math.Abs(r12)) / 2 / r12;
-                        double g5 = bnessto - destLuma + 1 - .1;
+                        double g5 = bnessto - srcLuma + 1 - .1;
                         double g6 = (g5 + Math.Abs(g5)) / 2 / g5;
-                        double r15 = destLuma - bnessfrom + 1 - .1;
+                        double r15 = srcLuma - bnessfrom + 1 - .1;
                         double r16 = (r15 + Math.Abs(r15)) / 2 / r15;
                         double g19 = g4 * r13;
                         double g33 = g6 * r16;
@@ -563,9 +561,7 @@ namespace ColorToAlpha
                         byte g = Utility.ClampToByte(a);
                         byte r = Utility.ClampToByte(a);
                         byte alph = Utility.ClampToByte(255);
-                        // The argument order is reversed against the call's B, G, R names, which
-                        // is harmless because all three are the same value.
-                        ColorBgra col = ColorBgra.FromBgra(r, g, b, alph);
+                        ColorBgra col = ColorBgra.FromBgra(b, g, r, alph);
                         *dstPtr = col;
                         ++dstPtr;
                     }
