@@ -17,10 +17,8 @@ Public Class Form1
         Text = "Paint.Net Plugin Manager X " & VersionNumber
         Dim regKey As RegistryKey
         Dim installDir As String
-        Dim regError As String = ""
         regKey = Registry.LocalMachine.OpenSubKey("Software\Paint.Net")
         If regKey IsNot Nothing Then
-            regKey.GetValue("TARGETDIR")
             installDir = CStr(regKey.GetValue("TARGETDIR"))
             regKey.Close()
         End If
@@ -32,8 +30,8 @@ Public Class Form1
             MessageBox.Show("Could not find a Registry Key for Paint.Net, now Checking Config for a Location. See Help for alternative Methods of finding an Installation Directory.", "Notice!")
             ' CurDir is the process working directory, not the program's folder, so the config
             ' file and both stored-aside folders depend on where the tool was started from.
-            If System.IO.File.Exists(CurDir().ToString & "\Config\installationfolder.txt") Then
-                Dim reader As System.IO.StreamReader = New System.IO.StreamReader(CurDir().ToString & "\Config\installationfolder.txt")
+            If System.IO.File.Exists(CurDir() & "\Config\installationfolder.txt") Then
+                Dim reader As System.IO.StreamReader = New System.IO.StreamReader(CurDir() & "\Config\installationfolder.txt")
                 Dim configText As String = reader.ReadToEnd()
                 reader.Close()
                 If configText <> "" Then
@@ -182,7 +180,7 @@ Public Class Form1
         End Try
 
         If System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) AndAlso Not System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) Then
-            '> move listbox item from listbox1 to listbox4 if above is a sucess <
+            '> move listbox item from listbox1 to listbox4 if above is a success <
             ListBox4.Items.Add(filetype)
             ' Remove matches by value, so with duplicate names only the first match is removed.
             ListBox1.Items.Remove(filetype)
@@ -208,7 +206,7 @@ Public Class Form1
         Catch ex As UnauthorizedAccessException
         End Try
         If System.IO.File.Exists(CurDir() & "\Effects\" & effect) AndAlso Not System.IO.File.Exists(installationdirectory & "\Effects\" & effect) Then
-            '> move listbox item from listbox2 to listbox3 if above is a sucess <
+            '> move listbox item from listbox2 to listbox3 if above is a success <
             ListBox3.Items.Add(effect)
             ListBox2.Items.Remove(effect)
         Else
@@ -234,7 +232,7 @@ Public Class Form1
         Catch ex As UnauthorizedAccessException
         End Try
         If System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) AndAlso Not System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) Then
-            '> movelistbox item from listbox4 to listbox1 if above is a sucess <
+            '> move listbox item from listbox4 to listbox1 if above is a success <
             ListBox4.Items.Remove(filetype)
             ListBox1.Items.Add(filetype)
         Else
@@ -260,7 +258,7 @@ Public Class Form1
         Catch ex As UnauthorizedAccessException
         End Try
         If System.IO.File.Exists(installationdirectory & "\Effects\" & effect) AndAlso Not System.IO.File.Exists(CurDir() & "\Effects\" & effect) Then
-            '>move listbox item from listbox3 to listbox2 if above is a sucess<
+            '>move listbox item from listbox3 to listbox2 if above is a success<
             ListBox3.Items.Remove(effect)
             ListBox2.Items.Add(effect)
         Else
