@@ -26,7 +26,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         PictureBox activepb;
         string outputfolder;
         
-        #region token stuff
+        #region script, output folder and rendering
 
         private System.ComponentModel.IContainer components;
         private System.Windows.Forms.Label label1;
@@ -37,12 +37,12 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         private System.Windows.Forms.Button btnBrowseFolder;
         private System.Windows.Forms.Button btnBrowseScript;
         private System.Windows.Forms.Button btnOK;
-        public Dialog(string[] args): base()
+        public Dialog(string[] args)
         {
             files = new List<string>();
             InitializeComponent();
             
-            btnDonate.Image = new Bitmap(typeof(jalbevio.effects.scriptlab.ScriptLab), "images.money.png");
+            btnDonate.Image = new Bitmap(typeof(ScriptLab), "images.money.png");
             this.Icon = PaintDotNet.Utility.ImageToIcon(new Bitmap(typeof(ScriptLab), "images.batchprocessor.png"));
             lblinfo.Text = "ScriptLab Batch Processor will not modify any of your images.\nInstead, it will save copies of the images to the Output Folder.";
             
@@ -88,7 +88,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
                     using (Surface dest = new Surface(doc.Size))
                     {
                         ScriptLab fx = new ScriptLab();
-                        fx.Dialog = (IScriptLabDialog)this;
+                        fx.Dialog = this;
                         doc.Render(new RenderArgs(dest));
                         // set environment and token info
                         fx.EnvironmentParameters = new PaintDotNet.Effects.EffectEnvironmentParameters(default(ColorBgra), default(ColorBgra), 2.0f, new PdnRegion(dest.Bounds), dest);
@@ -177,8 +177,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
             btnCancel.Visible = true;
             state = ExecState.Rendering;
             outputfolder = txtFolder.Text;
-            System.Threading.ThreadStart starter = new System.Threading.ThreadStart(Render);
-            System.Threading.Thread thrd= new System.Threading.Thread(starter);
+            System.Threading.Thread thrd = new System.Threading.Thread(Render);
             thrd.Priority = System.Threading.ThreadPriority.AboveNormal;
 
             thrd.Start(); 
@@ -212,7 +211,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
 
         #region image area
         
-        private void flowLayoutPanel1_DoubleClick(object sender, EventArgs e)
+        private void thumbspanel_DoubleClick(object sender, EventArgs e)
         {
             if (state == ExecState.Idle)
                 AddImages();
@@ -380,7 +379,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
                 return;
             }
             string paintdotnetexePath = System.IO.Path.Combine(targetdir, "PaintDotNet.exe");
-            System.Diagnostics.Process.Start(paintdotnetexePath, "\"" + (string)this.activepb.Tag + "\"");
+            System.Diagnostics.Process.Start(paintdotnetexePath, "\"" + this.activepb.Tag + "\"");
         }
 
         void clearimagesmenuitem_Click(object sender, EventArgs e)
@@ -428,7 +427,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
         }
         private void _SetProgressBarMaximum(object maximum)
         {
-            SetProgessBarMaximumCallback d = new SetProgessBarMaximumCallback(this.SetProgressBarMaximum);
+            SetProgressBarMaximumCallback d = new SetProgressBarMaximumCallback(this.SetProgressBarMaximum);
             try
             {
                 this.Invoke(d, new object[] { (int)maximum});
@@ -518,7 +517,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
                 return;
             }
         }
-        private delegate void SetProgessBarMaximumCallback(int maximum);
+        private delegate void SetProgressBarMaximumCallback(int maximum);
         private delegate void SetProgressBarValueCallback(int value);
         private delegate void ResetProgressBarValueCallBack();
         private delegate void IncrementProgressBarValueCallBack();
@@ -658,7 +657,7 @@ namespace jalbevio.effects.scriptlab.batchprocessor
             this.thumbspanel.Padding = new System.Windows.Forms.Padding(0, 0, 3, 0);
             this.thumbspanel.Size = new System.Drawing.Size(589, 245);
             this.thumbspanel.TabIndex = 4;
-            this.thumbspanel.DoubleClick += new System.EventHandler(this.flowLayoutPanel1_DoubleClick);
+            this.thumbspanel.DoubleClick += new System.EventHandler(this.thumbspanel_DoubleClick);
             this.thumbspanel.MouseClick += new System.Windows.Forms.MouseEventHandler(this.ShowContextMenu);
             // 
             // lblFPinfo
