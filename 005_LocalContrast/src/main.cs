@@ -84,9 +84,9 @@ namespace LocalContrast
       EffectPluginConfigToken newToken = (EffectPluginConfigToken) effectToken;
       // Only the number boxes are set here. Their ValueChanged handlers move the matching track
       // bars.
-      this.RadiusUpDown.Value = (Decimal) newToken.Radius;
-      this.AmountUpDown.Value = (Decimal) newToken.Amount;
-      this.ProtectUpDown.Value = (Decimal)newToken.Protect;
+      this.RadiusUpDown.Value = newToken.Radius;
+      this.AmountUpDown.Value = newToken.Amount;
+      this.ProtectUpDown.Value = newToken.Protect;
       this.checkBox1.Checked = newToken.checkBox1;
     }
 
@@ -248,7 +248,7 @@ namespace LocalContrast
       this.buttonReview.UseVisualStyleBackColor = true;
       this.buttonReview.Click += new System.EventHandler(this.buttonReview_Click);
       this.buttonReview.MouseDown += new System.Windows.Forms.MouseEventHandler(this.buttonReview_Click);
-      this.buttonReview.MouseUp += new System.Windows.Forms.MouseEventHandler(this.buttonReview_Click1);
+      this.buttonReview.MouseUp += new System.Windows.Forms.MouseEventHandler(this.buttonReview_MouseUp);
       // 
       // checkBox1
       // 
@@ -454,7 +454,7 @@ namespace LocalContrast
     /// <summary>
     /// Mouse up sets the flag again, so the effect comes back in the preview.
     /// </summary>
-    private void buttonReview_Click1(object sender, EventArgs e)
+    private void buttonReview_MouseUp(object sender, EventArgs e)
     {
       this.checkBox1.Checked = true;
       buttonOK.Focus();
@@ -504,7 +504,7 @@ namespace LocalContrast
     }
 
     public EffectPlugin()
-      : base(EffectPlugin.StaticName, (Image) EffectPlugin.StaticImage, EffectPlugin.StaticSubMenuName, EffectFlags.Configurable)
+      : base(StaticName, StaticImage, StaticSubMenuName, EffectFlags.Configurable)
     {
       // The blur effect and its property collection are created once per instance. Each Render
       // builds a new token from them.
@@ -518,36 +518,29 @@ namespace LocalContrast
 
     public override EffectConfigDialog CreateConfigDialog()
     {
-      EffectConfigDialog effectConfigDialog = (EffectConfigDialog) new EffectPluginConfigDialog();
-      return effectConfigDialog;
+      return new EffectPluginConfigDialog();
     }
  
     public override unsafe void Render(EffectConfigToken parameters, RenderArgs dstArgs, RenderArgs srcArgs, Rectangle[] rois, int startIndex, int length)
     {
-      EffectPluginConfigToken parameters1 = (EffectPluginConfigToken) parameters;
+      EffectPluginConfigToken token = (EffectPluginConfigToken) parameters;
       PdnRegion simpleClippingRegion = this.EnvironmentParameters.GetSelection (srcArgs.Bounds);
-      this.EnvironmentParameters.GetSelection(srcArgs.Bounds).GetBoundsInt();
-      int S = parameters1.Radius;
 
-      PropertyBasedEffectConfigToken token =
+      PropertyBasedEffectConfigToken blurToken =
         new PropertyBasedEffectConfigToken(blurProps);
 
-      token.SetPropertyValue((object) UnfocusEffect.PropertyNames.Radius, (object) parameters1.Radius);
-      blurEffect.SetRenderInfo((EffectConfigToken) token, dstArgs, srcArgs);
+      blurToken.SetPropertyValue(UnfocusEffect.PropertyNames.Radius, token.Radius);
+      blurEffect.SetRenderInfo(blurToken, dstArgs, srcArgs);
 
-      this.OnSetRenderInfo((EffectConfigToken) token, dstArgs, srcArgs);
+      this.OnSetRenderInfo(blurToken, dstArgs, srcArgs);
 
-      int P = parameters1.Amount;
-      int Protect = parameters1.Protect;
+      int amount = token.Amount;
+      int smoothing = token.Protect;
 
-      bool checkBox1 = parameters1.checkBox1;
-
-      if (checkBox1 == false)
+      if (token.checkBox1 == false)
       {
 
-        Surface surface1 = dstArgs.Surface;
-        Surface surface2 = srcArgs.Surface;
-        Nop.Apply(surface1, surface2, rois, startIndex, length);
+        Nop.Apply(dstArgs.Surface, srcArgs.Surface, rois, startIndex, length);
       }
 
       else
@@ -574,9 +567,9 @@ namespace LocalContrast
             int blur_intensity;
             float fBlur;
             blur_intensity = Blur.GetIntensityByte();
-            fBlur = (float)blur_intensity;
+            fBlur = blur_intensity;
 
-            if (simpleClippingRegion.IsVisible((float)x, (float)y))
+            if (simpleClippingRegion.IsVisible(x, y))
             {
 
 
@@ -606,29 +599,28 @@ namespace LocalContrast
               double delta;
 
 
-              amountRatio = (float)P / 100f;
+              amountRatio = amount / 100f;
               int intensity;
               byte pixeldata;
 
               float fBO;
               intensity = Unblur.GetIntensityByte();
-              fBO = (float)intensity;
+              fBO = intensity;
               intensityDifference = fBO - fBlur;
               // A difference of exactly +1 level is treated as none. A difference of -1 is not.
               if (intensityDifference == 1.0) intensityDifference = 0.0;
 
               double O1 = 0.0;
-              int V = Protect;
-              if (V < 5)
+              if (smoothing < 5)
               {
-                O1 = (5 - V) * 20 / 100.0;
+                O1 = (5 - smoothing) * 20 / 100.0;
               }
               int O = 0;
-              if (V > 5)
+              if (smoothing > 5)
               {
                 // Smoothing 6..10 gives a margin O of 5..25 levels at both the top and the bottom
                 // of the range.
-                O = (V - 5) * 5;
+                O = (smoothing - 5) * 5;
               }
 
 

@@ -188,11 +188,6 @@ namespace PaintDotNet
             return false;
         }
 
-        public bool IsVisible(float x, float y)
-        {
-            return IsVisible((int)Math.Floor(x), (int)Math.Floor(y));
-        }
-
         public Rectangle GetBoundsInt()
         {
             Rectangle bounds = Rectangle.Empty;
