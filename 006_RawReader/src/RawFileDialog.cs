@@ -29,7 +29,7 @@ namespace RawReader
         private Label focalLengthLabel;
         private Label depthLabel;
         private Label sizeLabel;
-        private Panel whteBalancePanel;
+        private Panel whiteBalancePanel;
         private Label whiteBalanceLabel;
         private Panel basicsPanel;
         private Label basicsLabel;
@@ -81,7 +81,7 @@ namespace RawReader
             filterInfo.whiteBalance = dcraw.WhiteBalance.Camera;
             filterInfo.quality = dcraw.Quality.Adaptive;
 
-            // read all data from the stream, oops! A read may return fewer bytes than asked.
+            // read all data from the stream; a read may return fewer bytes than asked.
             byte[] data = new byte[stream.Length];
             for (int read = 0, n = 1; read < data.Length && n > 0; read += n)
                 n = stream.Read(data, read, data.Length - read);
@@ -112,7 +112,7 @@ namespace RawReader
             dcraw.IdentifyInfo identifyInfo = new dcraw.IdentifyInfo();
             // The designer texts hold {0}/{1} placeholders and are formatted only once, here. On
             // failure the labels keep their raw placeholders.
-            if (dcraw.ReadIdentifyInfo(data, ref identifyInfo) == (int)dcraw.ReturnResult.Ok)
+            if (dcraw.ReadIdentifyInfo(data, ref identifyInfo) == dcraw.ReturnResult.Ok)
             {
                 // set window title, status values
                 Text = string.Format(Text, identifyInfo.cameraMake, identifyInfo.cameraModel);
@@ -122,7 +122,7 @@ namespace RawReader
                 shutterLabel.Text = string.Format(shutterLabel.Text,
                     identifyInfo.shutter < 1.0f ? string.Format("1/{0:F0}", 1.0f / identifyInfo.shutter) : identifyInfo.shutter.ToString());
                 apertureLabel.Text = string.Format(apertureLabel.Text, identifyInfo.aperture);
-                focalLengthLabel.Text = string.Format(focalLengthLabel.Text, identifyInfo.focalLenght);
+                focalLengthLabel.Text = string.Format(focalLengthLabel.Text, identifyInfo.focalLength);
                 sizeLabel.Text = string.Format(sizeLabel.Text, identifyInfo.imageWidth, identifyInfo.imageHeight);
                 depthLabel.Text = string.Format(depthLabel.Text, identifyInfo.bytesPerSample);
 
@@ -147,7 +147,7 @@ namespace RawReader
         {
             this.previewImage = new System.Windows.Forms.PictureBox();
             this.controlPanel = new System.Windows.Forms.Panel();
-            this.whteBalancePanel = new System.Windows.Forms.Panel();
+            this.whiteBalancePanel = new System.Windows.Forms.Panel();
             this.whiteBalanceSelector = new System.Windows.Forms.Panel();
             this.autoRadioButton = new System.Windows.Forms.RadioButton();
             this.shotRadioButton = new System.Windows.Forms.RadioButton();
@@ -171,7 +171,7 @@ namespace RawReader
             this.dcrawLabel = new System.Windows.Forms.Label();
             ((System.ComponentModel.ISupportInitialize)(this.previewImage)).BeginInit();
             this.controlPanel.SuspendLayout();
-            this.whteBalancePanel.SuspendLayout();
+            this.whiteBalancePanel.SuspendLayout();
             this.whiteBalanceSelector.SuspendLayout();
             this.basicsPanel.SuspendLayout();
             this.buttonPanel.SuspendLayout();
@@ -190,7 +190,7 @@ namespace RawReader
             // 
             // controlPanel
             // 
-            this.controlPanel.Controls.Add(this.whteBalancePanel);
+            this.controlPanel.Controls.Add(this.whiteBalancePanel);
             this.controlPanel.Controls.Add(this.basicsPanel);
             this.controlPanel.Dock = System.Windows.Forms.DockStyle.Right;
             this.controlPanel.Location = new System.Drawing.Point(571, 0);
@@ -198,16 +198,16 @@ namespace RawReader
             this.controlPanel.Size = new System.Drawing.Size(213, 432);
             this.controlPanel.TabIndex = 1;
             // 
-            // whteBalancePanel
+            // whiteBalancePanel
             // 
-            this.whteBalancePanel.AutoSize = true;
-            this.whteBalancePanel.Controls.Add(this.whiteBalanceSelector);
-            this.whteBalancePanel.Controls.Add(this.whiteBalanceLabel);
-            this.whteBalancePanel.Dock = System.Windows.Forms.DockStyle.Top;
-            this.whteBalancePanel.Location = new System.Drawing.Point(0, 123);
-            this.whteBalancePanel.Name = "whteBalancePanel";
-            this.whteBalancePanel.Size = new System.Drawing.Size(213, 68);
-            this.whteBalancePanel.TabIndex = 0;
+            this.whiteBalancePanel.AutoSize = true;
+            this.whiteBalancePanel.Controls.Add(this.whiteBalanceSelector);
+            this.whiteBalancePanel.Controls.Add(this.whiteBalanceLabel);
+            this.whiteBalancePanel.Dock = System.Windows.Forms.DockStyle.Top;
+            this.whiteBalancePanel.Location = new System.Drawing.Point(0, 123);
+            this.whiteBalancePanel.Name = "whiteBalancePanel";
+            this.whiteBalancePanel.Size = new System.Drawing.Size(213, 68);
+            this.whiteBalancePanel.TabIndex = 0;
             // 
             // whiteBalanceSelector
             // 
@@ -482,8 +482,8 @@ namespace RawReader
             ((System.ComponentModel.ISupportInitialize)(this.previewImage)).EndInit();
             this.controlPanel.ResumeLayout(false);
             this.controlPanel.PerformLayout();
-            this.whteBalancePanel.ResumeLayout(false);
-            this.whteBalancePanel.PerformLayout();
+            this.whiteBalancePanel.ResumeLayout(false);
+            this.whiteBalancePanel.PerformLayout();
             this.whiteBalanceSelector.ResumeLayout(false);
             this.whiteBalanceSelector.PerformLayout();
             this.basicsPanel.ResumeLayout(false);
@@ -496,7 +496,7 @@ namespace RawReader
         #endregion
 
         /// <summary>
-        /// Run the image processing/updating call on a background thred.
+        /// Run the image processing/updating call on a background thread.
         /// </summary>
         private void DoUpdate()
         {
@@ -582,7 +582,7 @@ namespace RawReader
                     dcraw.GetIdentifyInfo(ref identifyInfo);
 
                     // create a bitmap of the processed image size
-                    Bitmap bmp = new Bitmap((int)identifyInfo.loadedImageWidth, (int)identifyInfo.loadedImageHeight,
+                    Bitmap bmp = new Bitmap(identifyInfo.loadedImageWidth, identifyInfo.loadedImageHeight,
                         System.Drawing.Imaging.PixelFormat.Format24bppRgb);
                     BitmapData bitmapData = bmp.LockBits(
                         new Rectangle(new Point(), bmp.Size),
@@ -606,13 +606,11 @@ namespace RawReader
                     for (int y = 0; y < identifyInfo.loadedImageHeight; ++y)
                     {
                         Marshal.Copy(data,
-                            (int)y * (int)identifyInfo.loadedImageWidth * 3,
+                            y * identifyInfo.loadedImageWidth * 3,
                             row,
-                            (int)identifyInfo.loadedImageWidth * 3);
+                            identifyInfo.loadedImageWidth * 3);
 
-                        Int64 temp = row.ToInt64();
-                        temp += bitmapData.Stride;
-                        row = new IntPtr(temp);
+                        row = new IntPtr(row.ToInt64() + bitmapData.Stride);
                     }
                     bmp.UnlockBits(bitmapData);
 

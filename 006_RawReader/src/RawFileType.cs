@@ -21,7 +21,7 @@ namespace RawReader
         {
         }
 
-        protected override PaintDotNet.Document OnLoad(System.IO.Stream input)
+        protected override PaintDotNet.Document OnLoad(Stream input)
         {
             // The stream may already have been read from, so it is rewound before the dialog looks
             // at it.
@@ -38,22 +38,22 @@ namespace RawReader
 
             // Reads the whole file into memory, since the decoder takes the file as one byte
             // array; a read may return fewer bytes than asked.
-            byte[] stream = new byte[input.Length];
+            byte[] data = new byte[input.Length];
             input.Seek(0, SeekOrigin.Begin);
-            for (int read = 0, n = 1; read < stream.Length && n > 0; read += n)
-                n = input.Read(stream, read, stream.Length - read);
+            for (int read = 0, n = 1; read < data.Length && n > 0; read += n)
+                n = input.Read(data, read, data.Length - read);
 
             dcraw.IdentifyInfo identifyInfo = new dcraw.IdentifyInfo();
             // Identification failing means the decoder does not recognise the file, so loading
             // stops with an error.
-            dcraw.ReturnResult ret = dcraw.ReadIdentifyInfo(stream, ref identifyInfo);
+            dcraw.ReturnResult ret = dcraw.ReadIdentifyInfo(data, ref identifyInfo);
             if (ret != dcraw.ReturnResult.Ok)
             {
                 MessageBox.Show("Cannot get information from stream.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return null;
             }
 
-            LoadFileDialog loadFileDialog = new LoadFileDialog(identifyInfo.cameraMake, identifyInfo.cameraModel, fileDialog.FilterInfo, stream);
+            LoadFileDialog loadFileDialog = new LoadFileDialog(identifyInfo.cameraMake, identifyInfo.cameraModel, fileDialog.FilterInfo, data);
             // A picture that cannot be decoded opens nothing; the dialog has said so.
             DialogResult loaded = loadFileDialog.ShowDialog();
             loadFileDialog.Dispose();

@@ -61,7 +61,7 @@ namespace RawReader
             public float isoSpeed;
             public float shutter;
             public float aperture;
-            public float focalLenght;
+            public float focalLength;
             public Int32 embeddedProfile;
             public Int32 rawImages;
             public double pixelAspect;
@@ -110,27 +110,27 @@ namespace RawReader
             }
         }
 
-        public static ReturnResult ReadIdentifyInfo(byte[] stream, ref IdentifyInfo info)
+        public static ReturnResult ReadIdentifyInfo(byte[] data, ref IdentifyInfo info)
         {
             if (Is64Bit)
             {
-                return (ReturnResult) dcraw64.ReadIdentifyInfo(stream, stream.Length, ref info);
+                return (ReturnResult) dcraw64.ReadIdentifyInfo(data, data.Length, ref info);
             }
             else
             {
-                return (ReturnResult) dcraw32.ReadIdentifyInfo(stream, stream.Length, ref info);
+                return (ReturnResult) dcraw32.ReadIdentifyInfo(data, data.Length, ref info);
             }
         }
 
-        public static ReturnResult ReadImage(byte[] stream, bool halfSize)
+        public static ReturnResult ReadImage(byte[] data, bool halfSize)
         {
             if (Is64Bit)
             {
-                return (ReturnResult)dcraw64.ReadImage(stream, stream.Length, halfSize ? 1 : 0);
+                return (ReturnResult)dcraw64.ReadImage(data, data.Length, halfSize ? 1 : 0);
             }
             else
             {
-                return (ReturnResult)dcraw32.ReadImage(stream, stream.Length, halfSize ? 1 : 0);
+                return (ReturnResult)dcraw32.ReadImage(data, data.Length, halfSize ? 1 : 0);
             }
         }
 
@@ -213,10 +213,10 @@ namespace RawReader
         sealed class dcraw32
         {
             [DllImport("dcraw.dll", CharSet = CharSet.Ansi)]
-            internal static extern Int32 ReadIdentifyInfo(byte[] stream, Int32 length, ref IdentifyInfo identifyInfo);
+            internal static extern Int32 ReadIdentifyInfo(byte[] data, Int32 length, ref IdentifyInfo identifyInfo);
 
             [DllImport("dcraw.dll", CharSet = CharSet.Ansi)]
-            internal static extern Int32 ReadImage(byte[] stream, Int32 length, Int32 halfSize);
+            internal static extern Int32 ReadImage(byte[] data, Int32 length, Int32 halfSize);
 
             [DllImport("dcraw.dll", CharSet = CharSet.Ansi)]
             internal static extern Int32 GetIdentifyInfo(ref IdentifyInfo identifyInfo);
@@ -231,10 +231,10 @@ namespace RawReader
         sealed class dcraw64
         {
             [DllImport("dcraw64.dll", CharSet = CharSet.Ansi)]
-            internal static extern Int32 ReadIdentifyInfo(byte[] stream, Int32 length, ref IdentifyInfo identifyInfo);
+            internal static extern Int32 ReadIdentifyInfo(byte[] data, Int32 length, ref IdentifyInfo identifyInfo);
 
             [DllImport("dcraw64.dll", CharSet = CharSet.Ansi)]
-            internal static extern Int32 ReadImage(byte[] stream, Int32 length, Int32 halfSize);
+            internal static extern Int32 ReadImage(byte[] data, Int32 length, Int32 halfSize);
 
             [DllImport("dcraw64.dll", CharSet = CharSet.Ansi)]
             internal static extern Int32 GetIdentifyInfo(ref IdentifyInfo identifyInfo);

@@ -21,7 +21,7 @@ typedef struct {
     float isoSpeed;
     float shutter;
     float aperture;
-    float focalLenght;
+    float focalLength;
     int32_t embeddedProfile;
     int32_t rawImages;
     double pixelAspect;
@@ -85,7 +85,7 @@ static void fill_info(libraw_data_t *raw, IdentifyInfo *info)
     info->isoSpeed = raw->other.iso_speed;
     info->shutter = raw->other.shutter;
     info->aperture = raw->other.aperture;
-    info->focalLenght = raw->other.focal_len;
+    info->focalLength = raw->other.focal_len;
     info->embeddedProfile = raw->color.profile_length > 0;
     info->rawImages = raw->idata.raw_count;
     info->pixelAspect = raw->sizes.pixel_aspect;
