@@ -40,13 +40,12 @@ namespace ShadowHighlight
             return new EffectPluginConfigDialog();
         }
 
-        UnaryPixelOps.Identity Nop = new PaintDotNet.UnaryPixelOps.Identity();
+        UnaryPixelOps.Identity Nop = new UnaryPixelOps.Identity();
 
         public override unsafe void Render(EffectConfigToken parameters, RenderArgs dstArgs, RenderArgs srcArgs, Rectangle[] rois, int startIndex, int length)
         {
             EffectPluginConfigToken token = (EffectPluginConfigToken)parameters;
-            PdnRegion SelectionRegion = (PdnRegion)this.EnvironmentParameters.GetSelection(srcArgs.Bounds);
-            Rectangle selection = this.EnvironmentParameters.GetSelection(srcArgs.Bounds).GetBoundsInt();
+            PdnRegion SelectionRegion = this.EnvironmentParameters.GetSelection(srcArgs.Bounds);
 
             int Redvalue = token.Redvalue;
             int Greenvalue = token.Greenvalue;
@@ -60,7 +59,6 @@ namespace ShadowHighlight
             int Ssaturation = token.Ssaturation;
             int Deepshadow = token.Deepshadow;
             bool checkBox2 = token.checkBox2;
-            int Radius = token.Radius;
 
             PropertyBasedEffectConfigToken blurParameters = new PropertyBasedEffectConfigToken(this.blurProps);
             blurParameters.SetPropertyValue(GaussianBlurEffect.PropertyNames.Radius, token.Radius);
@@ -70,9 +68,7 @@ namespace ShadowHighlight
 
             if (checkBox2 == false)
             {
-                Surface dest = dstArgs.Surface;
-                Surface src = srcArgs.Surface;
-                this.Nop.Apply(dest, src, rois, startIndex, length);
+                this.Nop.Apply(dstArgs.Surface, srcArgs.Surface, rois, startIndex, length);
             }
             else
             {
@@ -116,16 +112,16 @@ namespace ShadowHighlight
                                 float ss = Ssaturation / 100.0f;
                                 // A black blurred pixel (I = 0) counts as grey, so each channel then
                                 // weighs its plain weight.
-                                float Lb = I == 0 ? Redvalue / 100.0f : r1 * (Redvalue / 100.0f) / I;
+                                float Lr = I == 0 ? Redvalue / 100.0f : r1 * (Redvalue / 100.0f) / I;
                                 float Lg = I == 0 ? Greenvalue / 100.0f : g1 * (Greenvalue / 100.0f) / I;
-                                float Lr = I == 0 ? Bluevalue / 100.0f : b1 * (Bluevalue / 100.0f) / I;
+                                float Lb = I == 0 ? Bluevalue / 100.0f : b1 * (Bluevalue / 100.0f) / I;
                                 float Background = (r + g + b) / 3.0f;
                                 var BL = I - Background;
                                 // Slevels pulls the background toward the blurred mean: at 75,
                                 // with I = 100 and Background = 60, BG = 60 + 40 * 0.75 = 90.
                                 var Bl = BL * Slevels / 100.0f;
                                 var BG = Background + Bl;
-                                var L = (Lb + Lg + Lr) / 3.0f;
+                                var L = (Lr + Lg + Lb) / 3.0f;
                                 float ShadowB = 1.0f;
                                 float HighlightB = 0.0f;
                                 // With Shadows at zero or below, HighlightB stays 0 and B becomes

@@ -40,7 +40,6 @@ namespace ShadowHighlight
 
 
         public EffectPluginConfigToken()
-            : base()
         {
             // Defaults: Radius is passed straight to the blur; the percentage fields are divided
             // by 100 in Render, so 100 means full weight.
