@@ -12,7 +12,7 @@ namespace Sharpen_
 	/// Unsharp-mask style sharpen. The blur is rendered into the destination first, and each source
 	/// pixel is then pushed away from its blurred value.
 	/// </summary>
-	public class EffectPlugin : PaintDotNet.Effects.Effect
+	public class EffectPlugin : Effect
 	{
 	    public static string StaticName
 		{
@@ -67,7 +67,6 @@ namespace Sharpen_
         	EffectPluginConfigToken token = (EffectPluginConfigToken)parameters;
         	
         	PdnRegion selection = EnvironmentParameters.GetSelection(srcArgs.Bounds);
-        	Rectangle selectionAsRect = EnvironmentParameters.GetSelection(srcArgs.Bounds).GetBoundsInt();
 			
 			int radius = token.Radius;
             
@@ -93,19 +92,17 @@ namespace Sharpen_
 			
 			float o = 1;	
 				
-			bool chatrange = token.checkBox1;	
+			bool enabled = token.checkBox1;	
 			// When the switch is off, the source is copied unchanged into the requested rectangles
 			// and no blur runs.
-			if (!chatrange) {
-				Surface dst = dstArgs.Surface;
-            	Surface src = srcArgs.Surface;
-            	Nop.Apply(dst, src, rois, startIndex, length);
+			if (!enabled) {
+            	Nop.Apply(dstArgs.Surface, srcArgs.Surface, rois, startIndex, length);
 			    return;
 			}
 			
 			// After this call, dst holds the blurred image, so A below is the blurred pixel and B
 			// is the original.
-			blurEffect.Render(rois, startIndex, length); //APPLY BLUR	
+			blurEffect.Render(rois, startIndex, length);	
 
             for (int ri = startIndex; ri < startIndex + length; ++ri)
             {
@@ -113,7 +110,7 @@ namespace Sharpen_
 
                 for (int y = rect.Top; y < rect.Bottom; ++y)
                 {
-                    ColorBgra* n = srcArgs.Surface.GetPointAddressUnchecked(rect.Left, y);
+                    ColorBgra* srcptr = srcArgs.Surface.GetPointAddressUnchecked(rect.Left, y);
                     ColorBgra* dstptr = dstArgs.Surface.GetPointAddressUnchecked(rect.Left, y);
 					
                     for (int x = rect.Left; x < rect.Right; ++x)
@@ -144,24 +141,24 @@ namespace Sharpen_
 							B1 = B.B;
 							Alpha = B.A;
 						
-							float r = red/(float)100;
-							float g = green/(float)100;
-							float b = blue/(float)100;
+							float r = red/100f;
+							float g = green/100f;
+							float b = blue/100f;
 							// Channel weights are relative to the blurred pixel's mean, so at
 							// 100/100/100 Averg is 1.
-							float m = (R2 + G2 + B2)/(float)3;
+							float m = (R2 + G2 + B2)/3f;
 							float Rw = R2*r/m;
 							float Gw = G2*g/m;
 							float Bw = B2*b/m;
 							float Averg = (Rw+Gw+Bw)/3 ;
 							
-							Percent =  amount/(float)100; 
+							Percent =  amount/100f; 
 							tre_hold = tre;
 							tre_hold /= 10;
-							Dark = dark/(float)100;
-							Bright = bright/(float)100;
-							HighHold = high/(float)100;
-							Shad1 = sh/(float)100;
+							Dark = dark/100f;
+							Bright = bright/100f;
+							HighHold = high/100f;
+							Shad1 = sh/100f;
 							
 							
 							BriHold =  (float)(B.GetIntensity() * 255.0);
@@ -266,7 +263,7 @@ namespace Sharpen_
 			  				B = ColorBgra.FromBgra(B1, G1, R1, Alpha);
 			  				*dstptr = B;
 		  				}
-		  				n++;
+		  				srcptr++;
 		  				dstptr++;
                      }
 				}

@@ -34,7 +34,6 @@ namespace Sharpen_
 		
 		
         public EffectPluginConfigToken()
-            : base()
         {
             Radius = 1;
             Redvalue = 100;

@@ -188,14 +188,6 @@ namespace PaintDotNet
             return false;
         }
 
-        public Rectangle GetBoundsInt()
-        {
-            Rectangle bounds = Rectangle.Empty;
-            foreach (Rectangle r in rects)
-                bounds = bounds.IsEmpty ? r : Rectangle.Union(bounds, r);
-            return bounds;
-        }
-
         internal PdnRegion Clip(Rectangle bounds)
         {
             List<Rectangle> clipped = new List<Rectangle>();
