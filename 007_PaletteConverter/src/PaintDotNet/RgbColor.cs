@@ -18,7 +18,7 @@ namespace PaintDotNet
             this.Blue = B;
         }
 
-        public static RgbColor FromHsv(PickerColor hsv)
+        public static RgbColor FromHsv(HsvColor hsv)
         {
             return hsv.ToRgb();
         }
@@ -33,7 +33,7 @@ namespace PaintDotNet
         /// value as whole percentages, all truncated rather than rounded. For example, (255, 128,
         /// 0) gives hue 30.1, which becomes (30, 100, 100).
         /// </summary>
-        public PickerColor ToHsv()
+        public HsvColor ToHsv()
         {
             double hue;
             double saturation;
@@ -80,7 +80,7 @@ namespace PaintDotNet
             }
 
             // Math is done, return result
-            return new PickerColor((int)hue, (int)(saturation * 100), (int)(value * 100));
+            return new HsvColor((int)hue, (int)(saturation * 100), (int)(value * 100));
         }
 
         public override string ToString()

@@ -24,7 +24,7 @@ namespace PaletteConverter
             GlobalData.TitleDependencyChanged +=
                 new EventHandler(GlobalData_TitleDependencyChanged);
             GlobalData.SelectedIndexChanged +=
-                new EventHandler(GlobalData_SelectedPaletteChanged);
+                new EventHandler(GlobalData_SelectedIndexChanged);
 
             PopulateMenu();
 
@@ -206,7 +206,7 @@ namespace PaletteConverter
             GlobalData.LogAction("Colourpicker colour set to " + colourPicker.SelectedColour.ToString());
         }
 
-        private void GlobalData_SelectedPaletteChanged(object sender, EventArgs e)
+        private void GlobalData_SelectedIndexChanged(object sender, EventArgs e)
         {
             //select colourpicker colour
             colourPicker.SelectedColour = GlobalData.LoadedPalette.Contents[GlobalData.SelectedIndex];

@@ -32,7 +32,7 @@ namespace PaletteConverter
         }
         public void Run()
         {
-            NewPalette.DoNewPalette();
+            DoNewPalette();
         }
     }
 }

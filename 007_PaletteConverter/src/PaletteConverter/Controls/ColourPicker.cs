@@ -48,7 +48,7 @@ namespace PaletteConverter.Controls
             set
             {
                 selectedColour = value;
-                PickerColor hsv = new RgbColor(value.R, value.G, value.B).ToHsv();
+                HsvColor hsv = new RgbColor(value.R, value.G, value.B).ToHsv();
                 this.value = hsv.Value;
                 CursorPos = new Point(hsv.Hue * Field.Width / 360, (100 - hsv.Saturation) * (Field.Height - 1) / 100);
             }
@@ -88,7 +88,7 @@ namespace PaletteConverter.Controls
             {
                 return;
             }
-            PickerColor hsv = new PickerColor(cursorPos.X * 360 / Field.Width, 100 - cursorPos.Y * 100 / (Field.Height - 1), value);
+            HsvColor hsv = new HsvColor(cursorPos.X * 360 / Field.Width, 100 - cursorPos.Y * 100 / (Field.Height - 1), value);
             selectedColour = Color.FromArgb(selectedColour.A, RgbColor.FromHsv(hsv).ToColor());
             Invalidate();
             if (SelectedColourChanged != null) SelectedColourChanged(this, EventArgs.Empty);

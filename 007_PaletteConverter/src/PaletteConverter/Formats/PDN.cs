@@ -1,6 +1,6 @@
 using System;
 using System.IO;
-using PaletteConverter;
+
 namespace PaletteConverter.Formats
 {
     public class PDN : PFormat

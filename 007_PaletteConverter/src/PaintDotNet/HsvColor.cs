@@ -6,13 +6,13 @@ namespace PaintDotNet
     /// A colour as the picker shows it: hue in degrees 0..359, saturation and value in percent.
     /// </summary>
     [Serializable]
-    public struct PickerColor
+    public struct HsvColor
     {
         public int Hue;
         public int Saturation;
         public int Value;
 
-        public PickerColor(int hue, int saturation, int value)
+        public HsvColor(int hue, int saturation, int value)
         {
             this.Hue = hue;
             this.Saturation = saturation;
