@@ -389,7 +389,7 @@ namespace LocalContrast
       // Setting the box raises RadiusUpDown_ValueChanged. That handler then finds both values
       // equal and returns, so FinishTokenUpdate runs once per move and the two handlers never call
       // each other in a loop.
-      if ((decimal)this.Radius.Value != this.RadiusUpDown.Value)
+      if (this.Radius.Value != this.RadiusUpDown.Value)
       {
         this.RadiusUpDown.Value = this.Radius.Value;
         this.FinishTokenUpdate();
@@ -407,7 +407,7 @@ namespace LocalContrast
 
     private void Amount_Scroll(object sender, EventArgs e)
     {
-      if ((decimal)this.Amount.Value != this.AmountUpDown.Value)
+      if (this.Amount.Value != this.AmountUpDown.Value)
       {
         this.AmountUpDown.Value = this.Amount.Value;
         this.FinishTokenUpdate();
@@ -425,7 +425,7 @@ namespace LocalContrast
 
     private void Protect_Scroll(object sender, EventArgs e)
     {
-      if ((decimal)this.Protect.Value != this.ProtectUpDown.Value)
+      if (this.Protect.Value != this.ProtectUpDown.Value)
       {
         this.ProtectUpDown.Value = this.Protect.Value;
         this.FinishTokenUpdate();
@@ -434,7 +434,7 @@ namespace LocalContrast
 
     private void  ProtectUpDown_ValueChanged(object sender, EventArgs e)
     {
-      if ((decimal)this.Protect.Value != this.ProtectUpDown.Value)
+      if (this.Protect.Value != this.ProtectUpDown.Value)
       {
         this.Protect.Value = (int) this.ProtectUpDown.Value;
         this.FinishTokenUpdate();
