@@ -163,6 +163,20 @@ Public Class Form1
     End Sub
 
     ''' <summary>
+    ''' Moves a plug-in file and tells whether it now stands at the target and no longer at the
+    ''' source. A plug-in that is in use, already at the target or behind missing rights stays
+    ''' where it was, and the caller tells the user.
+    ''' </summary>
+    Private Function MovePlugin(ByVal source As String, ByVal target As String) As Boolean
+        Try
+            System.IO.File.Move(source, target)
+        Catch ex As System.IO.IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+        Return System.IO.File.Exists(target) AndAlso Not System.IO.File.Exists(source)
+    End Function
+
+    ''' <summary>
     ''' Moves the selected file type from the editor's folder to the stored-aside folder. The list
     ''' item moves only after the file is confirmed at its new place, so the lists keep matching the
     ''' folders.
@@ -171,15 +185,7 @@ Public Class Form1
         If ListBox1.SelectedItem Is Nothing Then Exit Sub
         Dim filetype As String = ListBox1.SelectedItem.ToString
         '>>Uninstall filetype<<
-        ' A plugin that is in use, already at the target or behind missing rights stays
-        ' where it was, and the check below tells the user.
-        Try
-            System.IO.File.Move(installationdirectory & "\FileTypes\" & filetype, CurDir() & "\FileTypes\" & filetype)
-        Catch ex As System.IO.IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
-
-        If System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) AndAlso Not System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) Then
+        If MovePlugin(installationdirectory & "\FileTypes\" & filetype, CurDir() & "\FileTypes\" & filetype) Then
             '> move listbox item from listbox1 to listbox4 if above is a success <
             ListBox4.Items.Add(filetype)
             ' Remove matches by value, so with duplicate names only the first match is removed.
@@ -200,12 +206,7 @@ Public Class Form1
         If ListBox2.SelectedItem Is Nothing Then Exit Sub
         Dim effect As String = ListBox2.SelectedItem.ToString
         '>> uninstall Effect<<
-        Try
-            System.IO.File.Move(installationdirectory & "\Effects\" & effect, CurDir() & "\Effects\" & effect)
-        Catch ex As System.IO.IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
-        If System.IO.File.Exists(CurDir() & "\Effects\" & effect) AndAlso Not System.IO.File.Exists(installationdirectory & "\Effects\" & effect) Then
+        If MovePlugin(installationdirectory & "\Effects\" & effect, CurDir() & "\Effects\" & effect) Then
             '> move listbox item from listbox2 to listbox3 if above is a success <
             ListBox3.Items.Add(effect)
             ListBox2.Items.Remove(effect)
@@ -226,12 +227,7 @@ Public Class Form1
         If ListBox4.SelectedItem Is Nothing Then Exit Sub
         Dim filetype As String = ListBox4.SelectedItem.ToString
         '>> Install filetype <<
-        Try
-            System.IO.File.Move(CurDir() & "\FileTypes\" & filetype, installationdirectory & "\FileTypes\" & filetype)
-        Catch ex As System.IO.IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
-        If System.IO.File.Exists(installationdirectory & "\FileTypes\" & filetype) AndAlso Not System.IO.File.Exists(CurDir() & "\FileTypes\" & filetype) Then
+        If MovePlugin(CurDir() & "\FileTypes\" & filetype, installationdirectory & "\FileTypes\" & filetype) Then
             '> move listbox item from listbox4 to listbox1 if above is a success <
             ListBox4.Items.Remove(filetype)
             ListBox1.Items.Add(filetype)
@@ -252,12 +248,7 @@ Public Class Form1
         If ListBox3.SelectedItem Is Nothing Then Exit Sub
         Dim effect As String = ListBox3.SelectedItem.ToString
         '>> Install Effect <<
-        Try
-            System.IO.File.Move(CurDir() & "\Effects\" & effect, installationdirectory & "\Effects\" & effect)
-        Catch ex As System.IO.IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
-        If System.IO.File.Exists(installationdirectory & "\Effects\" & effect) AndAlso Not System.IO.File.Exists(CurDir() & "\Effects\" & effect) Then
+        If MovePlugin(CurDir() & "\Effects\" & effect, installationdirectory & "\Effects\" & effect) Then
             '>move listbox item from listbox3 to listbox2 if above is a success<
             ListBox3.Items.Remove(effect)
             ListBox2.Items.Add(effect)
