@@ -72,12 +72,7 @@ namespace PaletteConverter
             }
             // The colours are copied into a new palette so later in-place edits, as in Cut and
             // RandomColour, leave the snapshot untouched.
-            StoredPalette tmp = new StoredPalette();
-            for (int i = 0; i < loadedPalette.Contents.Count; i++)
-            {
-                tmp.Contents.Add(loadedPalette.Contents[i]);
-            }
-            History.Add(tmp);
+            History.Add(loadedPalette.Copy());
             HistoryPos = History.Count - 1;
             LogAction("Updated history. HistoryPos: " + HistoryPos.ToString());
         }

@@ -19,7 +19,7 @@ namespace PaletteConverter
             // Already at the newest snapshot, so there is nothing to redo.
             if (GlobalData.HistoryPos == GlobalData.History.Count - 1) { return; }
             GlobalData.HistoryPos++;
-            GlobalData.LoadedPalette = new StoredPalette { Contents = new System.Collections.Generic.List<Color>(GlobalData.History[GlobalData.HistoryPos].Contents) };
+            GlobalData.LoadedPalette = GlobalData.History[GlobalData.HistoryPos].Copy();
         }
     }
 }

@@ -10,5 +10,14 @@ namespace PaletteConverter
     public class StoredPalette
     {
         public List<Color> Contents = new List<Color>();
+
+        /// <summary>
+        /// A palette with the same colours in a list of its own, so edits made in place to one leave
+        /// the other untouched.
+        /// </summary>
+        public StoredPalette Copy()
+        {
+            return new StoredPalette { Contents = new List<Color>(Contents) };
+        }
     }
 }

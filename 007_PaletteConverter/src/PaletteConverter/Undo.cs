@@ -23,7 +23,7 @@ namespace PaletteConverter
             // Later snapshots stay in History for Redo until the next UpdateHistory drops them.
             // The palette is a copy, so edits made in place leave the snapshot untouched.
             GlobalData.HistoryPos--;
-            GlobalData.LoadedPalette = new StoredPalette { Contents = new System.Collections.Generic.List<System.Drawing.Color>(GlobalData.History[GlobalData.HistoryPos].Contents) };
+            GlobalData.LoadedPalette = GlobalData.History[GlobalData.HistoryPos].Copy();
         }
     }
 }
