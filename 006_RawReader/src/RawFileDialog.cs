@@ -47,6 +47,7 @@ namespace RawReader
         private BackgroundWorker loader = new BackgroundWorker();
         private BackgroundWorker updater = new BackgroundWorker();
         private dcraw.FilterInfo filterInfo;
+        private byte[] data;
         private bool needUpdate;
         private bool needClose;
         private DialogResult closeResult;
@@ -82,7 +83,7 @@ namespace RawReader
             filterInfo.quality = dcraw.Quality.Adaptive;
 
             // read all data from the stream; a read may return fewer bytes than asked.
-            byte[] data = new byte[stream.Length];
+            data = new byte[stream.Length];
             for (int read = 0, n = 1; read < data.Length && n > 0; read += n)
                 n = stream.Read(data, read, data.Length - read);
 
@@ -718,6 +719,14 @@ namespace RawReader
         #endregion
 
         #region Member Functions
+        /// <summary>
+        /// The whole file, as the decoder takes it: one byte array.
+        /// </summary>
+        public byte[] Data
+        {
+            get { return data; }
+        }
+
         public dcraw.FilterInfo FilterInfo
         {
             get

@@ -36,12 +36,9 @@ namespace RawReader
                 return null;
             }
 
-            // Reads the whole file into memory, since the decoder takes the file as one byte
-            // array; a read may return fewer bytes than asked.
-            byte[] data = new byte[input.Length];
-            input.Seek(0, SeekOrigin.Begin);
-            for (int read = 0, n = 1; read < data.Length && n > 0; read += n)
-                n = input.Read(data, read, data.Length - read);
+            // The dialog has read the whole file into memory, since the decoder takes the file as
+            // one byte array.
+            byte[] data = fileDialog.Data;
 
             dcraw.IdentifyInfo identifyInfo = new dcraw.IdentifyInfo();
             // Identification failing means the decoder does not recognise the file, so loading
